@@ -25,6 +25,7 @@ Partial Class AddinModule
         Me.rbnbtn_BRIDEVIK_ImportBaselineEV = New AddinExpress.MSO.ADXRibbonButton(Me.components)
         Me.rbnbtn_BRIDEVIK_MLtoPNG = New AddinExpress.MSO.ADXRibbonButton(Me.components)
         Me.rbnbtn_About = New AddinExpress.MSO.ADXRibbonButton(Me.components)
+        Me.rbnbtn_Help = New AddinExpress.MSO.ADXRibbonButton(Me.components)
         Me.ImageList1 = New System.Windows.Forms.ImageList(Me.components)
         Me.adxProjectEvents = New AddinExpress.MSO.ADXProjectAppEvents(Me.components)
         Me.AdxShortcut_Ctrl_Shift_F = New AddinExpress.MSO.ADXKeyboardShortcut(Me.components)
@@ -51,6 +52,7 @@ Partial Class AddinModule
         Me.rbngrp_BRIDEVIK.Controls.Add(Me.rbnbtn_BRIDEVIK_ImportBaselineEV)
         Me.rbngrp_BRIDEVIK.Controls.Add(Me.rbnbtn_BRIDEVIK_MLtoPNG)
         Me.rbngrp_BRIDEVIK.Controls.Add(Me.rbnbtn_About)
+        Me.rbngrp_BRIDEVIK.Controls.Add(Me.rbnbtn_Help)
         Me.rbngrp_BRIDEVIK.Id = "adxRibbonGroup_78a5fc2498ea42bba392e80aa2d0a0a7"
         Me.rbngrp_BRIDEVIK.ImageTransparentColor = System.Drawing.Color.Transparent
         Me.rbngrp_BRIDEVIK.Ribbons = CType(8589934592, AddinExpress.MSO.ADXRibbons)
@@ -152,6 +154,15 @@ Partial Class AddinModule
         Me.rbnbtn_About.ImageTransparentColor = System.Drawing.Color.Transparent
         Me.rbnbtn_About.Ribbons = CType(8589934592, AddinExpress.MSO.ADXRibbons)
         '
+        'rbnbtn_Help
+        '
+        Me.rbnbtn_Help.Caption = "Help"
+        Me.rbnbtn_Help.Description = "Open the BRIDEVIK Utilities documentation."
+        Me.rbnbtn_Help.Id = "adxRibbonButton_9c48fd63e5224494aa84e105dfe39194"
+        Me.rbnbtn_Help.ImageMso = "Help"
+        Me.rbnbtn_Help.ImageTransparentColor = System.Drawing.Color.Transparent
+        Me.rbnbtn_Help.Ribbons = CType(8589934592, AddinExpress.MSO.ADXRibbons)
+        '
         'ImageList1
         '
         Me.ImageList1.ImageStream = CType(resources.GetObject("ImageList1.ImageStream"), System.Windows.Forms.ImageListStreamer)
@@ -187,4 +198,5 @@ Partial Class AddinModule
         Me.RegisterForAllUsers = True
         Me.SupportedApps = CType(32, AddinExpress.MSO.ADXOfficeHostApp)
     End Sub
+    Friend WithEvents rbnbtn_Help As AddinExpress.MSO.ADXRibbonButton
 End Class

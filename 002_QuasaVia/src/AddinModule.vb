@@ -338,7 +338,7 @@ Public Class AddinModule
 
     End Sub
 
-    Private Sub rbnbtn_Help_OnClick(ByVal sender As Object, ByVal control As AddinExpress.MSO.IRibbonControl, ByVal pressed As Boolean)
+    Private Sub rbnbtn_Help_OnClick(ByVal sender As Object, ByVal control As AddinExpress.MSO.IRibbonControl, ByVal pressed As Boolean) Handles rbnbtn_Help.OnClick
         LaunchHelp()
     End Sub
 

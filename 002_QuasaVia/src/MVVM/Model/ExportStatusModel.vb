@@ -404,7 +404,7 @@ Namespace MVVM.Model
                                 issues.Add(New StatusLogicIssue(t.ID, t.UID, "Milestone with no Milestone Weight assigned."))
                             End If
                             If parentMW IsNot Nothing Then
-                                Dim mTask As Microsoft.Office.Interop.MSProject.Task = ThisProject.Tasks(t.UID)
+                                Dim mTask As Microsoft.Office.Interop.MSProject.Task = ThisProject.Tasks.UniqueID(t.UID)
                                 If parentMW.UID = FindHighestMilestoneParent(mTask, _settingsProfile.EVTFieldID).UniqueID Then
                                     If String.IsNullOrEmpty(t.WorkPackage) Then
                                         issues.Add(New StatusLogicIssue(t.ID, t.UID, "Milestone with no Work Package ID assigned."))

@@ -71,13 +71,13 @@ Namespace MVVM.Model
             ' mode back.
             lCalcPriorState = Me.ProjectApp.Calculation
 
-            dResponses = Message.GetUserFile(Me.ViewWindow, msg, extensions, 1, Me.ThisProject.Path)
+            dResponses = Core.Message.GetUserFile(Me.ViewWindow, msg, extensions, 1, Me.ThisProject.Path)
 
             If String.IsNullOrEmpty(dResponses) = False AndAlso IO.File.Exists(dResponses) = True Then
                 ' Checked before Excel is started, so an invalid profile exits with nothing to
                 ' clean up.
                 If Not _settingsProfile.IsValid Then
-                    Message.ShowMessage(New ShowMessageBoxArgs("The settings profile is not valid. Please check your settings.", TITLE, MessageBoxButtons.OK, MessageBoxIcon.Error), Me.ViewWindow)
+                    Core.Message.ShowMessage(New ShowMessageBoxArgs("The settings profile is not valid. Please check your settings.", TITLE, MessageBoxButtons.OK, MessageBoxIcon.Error), Me.ViewWindow)
                     Exit Sub
                 End If
 
@@ -112,7 +112,7 @@ Namespace MVVM.Model
                         Try
                             ' Any exception from the lookup is swallowed, leaving objRecord
                             ' Nothing so the whole row is marked instead of aborting the import.
-                            objRecord = Me.ThisProject.Tasks(objApp.Cells(lRowIndex, 1).Value)
+                            objRecord = Me.ThisProject.Tasks.UniqueID(objApp.Cells(lRowIndex, 1).Value)
                         Catch
                         End Try
 
@@ -220,8 +220,8 @@ Namespace MVVM.Model
                     ' Reset the display alerts to previous state if necessary.
                     Me.ProjectApp.DisplayAlerts = True
 
-                    If bTaskError And Not bErrors Then
-                        Message.ShowMessage(New ShowMessageBoxArgs("Some task Unique ID values in the import file " &
+                    If bTaskError Then
+                        Core.Message.ShowMessage(New ShowMessageBoxArgs("Some task Unique ID values in the import file " &
                             "were not found in the active project. All orange " &
                             "highlighted Unique ID values in the spreadsheet " &
                             "were ignored.", TITLE, MessageBoxButtons.OK, MessageBoxIcon.Error), Me.ViewWindow)
@@ -234,7 +234,7 @@ Namespace MVVM.Model
                     ' bDisplayAlerts stops the Finally block from closing it before the user can
                     ' review it.
                     If bErrors Then
-                        Message.ShowMessage(New ShowMessageBoxArgs("Issues were encountered while importing the Baseline EV Data. Some EV Data could not be set." & vbCrLf &
+                        Core.Message.ShowMessage(New ShowMessageBoxArgs("Issues were encountered while importing the Baseline EV Data. Some EV Data could not be set." & vbCrLf &
                             "Please review the spreadsheet and the orange highlighted cells that were not updated.",
                             TITLE, MessageBoxButtons.OK, MessageBoxIcon.Exclamation), Me.ViewWindow)
 
@@ -253,7 +253,7 @@ Namespace MVVM.Model
 
                         SetStatus("", False)
 
-                        Message.ShowMessage(New ShowMessageBoxArgs("Import Complete!", TITLE, MessageBoxButtons.OK, MessageBoxIcon.Information), Me.ViewWindow)
+                        Core.Message.ShowMessage(New ShowMessageBoxArgs("Import Complete!", TITLE, MessageBoxButtons.OK, MessageBoxIcon.Information), Me.ViewWindow)
                     End If
 
                     SetStatus("", False)

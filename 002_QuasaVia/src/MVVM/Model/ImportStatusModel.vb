@@ -137,7 +137,7 @@ Public Class ImportStatusModel
             ' Builds the name "Results Report <MMddyy hhmm>-<original file name>" in the source
             ' file's folder. The import file itself is never opened or changed; all work is done
             ' on this copy.
-            Dim sImportTrack As String = Path.GetDirectoryName(sStatusFile) & Path.DirectorySeparatorChar & "Results Report " & Format(Now, "MMddyy hhmm") & "-" & sImportOriginal.Name
+            Dim sImportTrack As String = Path.GetDirectoryName(sStatusFile) & Path.DirectorySeparatorChar & "Results Report " & Strings.Format(Now, "MMddyy hhmm") & "-" & sImportOriginal.Name
             sImportTrack = EnsureUniqueFilename(sImportTrack)
             sImportOriginal.CopyTo(sImportTrack)
 
@@ -344,7 +344,7 @@ Public Class ImportStatusModel
                     Try
                         ' A failed lookup skips the row entirely, so it gets no results and no
                         ' Task ID entry.
-                        oTask = ThisProject.Tasks.Item(.Cells(i, iUIDCol).Value)
+                        oTask = ThisProject.Tasks.UniqueID(.Cells(i, iUIDCol).Value)
                     Catch
                         If oTask Is Nothing Then Continue For
                     End Try
@@ -534,7 +534,7 @@ Public Class ImportStatusModel
                     tmpString = ""
                     arrFieldsMess.Clear()
                     Try
-                        oTask = ThisProject.Tasks.Item(.Cells(i, iUIDCol).Value)
+                        oTask = ThisProject.Tasks.UniqueID(.Cells(i, iUIDCol).Value)
 
                     Catch ex As Exception
                         oTask = Nothing
@@ -635,7 +635,7 @@ Public Class ImportStatusModel
                     SetStatus("Updating status item " & iCnt & " of " & lLastRow, False)
                     oTask = Nothing
                     Try
-                        oTask = ProjectApp.ActiveProject.Tasks.Item(.Cells(iCnt, iUIDCol).Value)
+                        oTask = ProjectApp.ActiveProject.Tasks.UniqueID(.Cells(iCnt, iUIDCol).Value)
 
                     Catch
                         'Do nothing - could be missing from UID or something
@@ -776,7 +776,7 @@ Public Class ImportStatusModel
                 .Cells(1, 1).Value = "Task Info"
                 .Cells(1, 9).Value = "Status Updates From BRIDEVIK"
                 .Cells(1, 16).Value = "IMS Result After BRIDEVIK Status Updates"
-                .Cells(1, 25).value = "Forecast Date Deltas"
+                .Cells(1, 24).value = "Forecast Date Deltas"
                 .Cells(1, 26).Value = "Critical Issues"
                 .Cells(1, 27).Value = "IMS Info as Provided to BRIDEVIK"
                 .Cells(1, 29).Value = "IMS Info Before Status Update"

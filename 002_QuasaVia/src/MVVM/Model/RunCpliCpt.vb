@@ -109,7 +109,7 @@ Public Class RunCpliCpt
             checkCpt = Me.CheckCpt()
             WriteResultsToSchedule(checkCpt, checkCpli)
         Catch ex As Exception
-            Dim _ErrorLogger As New ErrorLogger
+            Dim _ErrorLogger As New ErrorLogger(Nothing)
             _ErrorLogger.LogException(ex)
             Exit Sub
         End Try

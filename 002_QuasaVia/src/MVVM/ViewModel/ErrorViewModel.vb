@@ -9,6 +9,8 @@ Namespace MVVM.ViewModel
 
         ' Properties
         Private _errorList As ObservableCollection(Of Object)
+        Private _copyToClipboardCommand As RelayCommand
+        Private _selectTaskCommand As RelayCommand
 
         Public Property CopyToClipboardCommand As RelayCommand
             Get

@@ -11,6 +11,7 @@ Namespace MVVM.ViewModel
         Private WithEvents ViewWindow As IpmdarConversionView
         Private _profiles As List(Of String)
         Private _profile As String
+        Private _convertCommand As RelayCommand
         Private _viewClosingHandler As ComponentModel.CancelEventHandler = AddressOf OnViewWindowClosing
         ''' <summary>
         ''' Stays False until Convert runs; the closing prompt checks this flag.

@@ -387,7 +387,7 @@ Public Class SettingsViewModel
             Dim promptText As String = "You have unsaved changes to your settings profile. Do you want to save them now?"
             Dim args As New ShowMessageBoxArgs(promptText, "BRIDEVIK Utilities Settings", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
             ' The user's choice is read back from args.Result after this call.
-            Message.ShowMessage(args, Nothing)
+            Core.Message.ShowMessage(args, Nothing)
 
             If args.Result = DialogResult.Yes Then
                 SaveSettings()
@@ -501,7 +501,7 @@ Public Class SettingsViewModel
            Exemptions Is Nothing OrElse CamPc Is Nothing OrElse CostContract Is Nothing OrElse BcrNumber Is Nothing OrElse ControlAccount Is Nothing OrElse
            MajorEvent Is Nothing OrElse RiskId Is Nothing Then
 
-            Message.ShowMessage(New ShowMessageBoxArgs("You must set all field settings before saving.", "BRIDEVIK Utilities Settings", MessageBoxButtons.OK, MessageBoxIcon.Warning), ViewWindow)
+            Core.Message.ShowMessage(New ShowMessageBoxArgs("You must set all field settings before saving.", "BRIDEVIK Utilities Settings", MessageBoxButtons.OK, MessageBoxIcon.Warning), ViewWindow)
             Exit Sub
         End If
 
@@ -526,7 +526,7 @@ Public Class SettingsViewModel
 
         ' Cleared after the write so that closing right after a save does not prompt again.
         HasChanged = False
-        Message.ShowMessage(New ShowMessageBoxArgs("Settings saved!", "BRIDEVIK Utilities Settings", MessageBoxButtons.OK, MessageBoxIcon.Information), ViewWindow)
+        Core.Message.ShowMessage(New ShowMessageBoxArgs("Settings saved!", "BRIDEVIK Utilities Settings", MessageBoxButtons.OK, MessageBoxIcon.Information), ViewWindow)
     End Sub
 End Class
 End Namespace
