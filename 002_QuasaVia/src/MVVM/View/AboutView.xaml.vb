@@ -45,6 +45,7 @@ Public Class AboutView
             txtUpdateHyperlink.Text = "Up to Date"
         Else
             txtUpdateHyperlink.Text = "Update Available"
+            linkUpdate.NavigateUri = New Uri(Model.Common.UpdatePage)
         End If
     End Sub
     Private Sub linkHelp_Click(sender As Object, e As EventArgs) Handles linkHelp.Click
