@@ -71,11 +71,12 @@ Public Class LocalDocumentationServer
             For testPort As Integer = startPort To maxPort
                 If TryStartListener(testPort) Then
                     ' Successfully started on this port
+                    ' Set before the thread starts, whose request loop runs only while it holds.
+                    serverRunning = True
                     listenerThread = New Thread(AddressOf HandleRequests)
                     ' Background, so the listener thread does not keep the host process alive.
                     listenerThread.IsBackground = True
                     listenerThread.Start()
-                    serverRunning = True
                     Return True
                 End If
             Next
