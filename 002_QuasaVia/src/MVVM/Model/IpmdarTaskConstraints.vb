@@ -12,11 +12,7 @@ Public Class IpmdarTaskConstraints
 
     Public Sub Gather(ByVal msTask As Microsoft.Office.Interop.MSProject.Task, ByVal useGuid As Boolean)
         Try
-            If useGuid Then
-                Me.TaskID = CObj(msTask).Guid.ToString()
-            Else
-                Me.TaskID = msTask.UniqueID.ToString
-            End If
+            Me.TaskID = TaskKey(msTask, useGuid)
 
             Me.ConstraintDate = FormatDate(msTask.ConstraintDate.ToString)
             Select Case msTask.ConstraintType

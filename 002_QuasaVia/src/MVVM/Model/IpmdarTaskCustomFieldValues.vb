@@ -10,11 +10,7 @@ Public Class IpmdarTaskCustomFieldValues
 
     Public Sub Gather(ByVal settings As IpmdarSettings, ByVal msTask As Microsoft.Office.Interop.MSProject.Task, ByVal sCustomFieldID As String, ByVal sFieldName As String, ByVal lFieldConstant As Long, ByVal useGuid As Boolean, ByVal useLookup As Boolean)
         Try
-            If useGuid Then
-                Me.TaskID = CObj(msTask).Guid.ToString()
-            Else
-                Me.TaskID = msTask.UniqueID.ToString
-            End If
+            Me.TaskID = TaskKey(msTask, useGuid)
             Me.CustomFieldID = sCustomFieldID
 
             Dim sFieldText As String = msTask.GetField(lFieldConstant)

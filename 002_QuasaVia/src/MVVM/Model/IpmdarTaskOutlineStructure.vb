@@ -24,10 +24,5 @@ Public Class IpmdarTaskOutlineStructure
             Throw ex
         End Try
     End Sub
-
-    Private Function TaskKey(ByVal msTask As Microsoft.Office.Interop.MSProject.Task, ByVal useGuid As Boolean) As String
-        If useGuid Then Return CObj(msTask).Guid.ToString()
-        Return msTask.UniqueID.ToString
-    End Function
 End Class
 End Namespace

@@ -11,13 +11,8 @@ Public Class IpmdarTaskRelationships
 
     Public Sub Gather(ByVal msDependency As Microsoft.Office.Interop.MSProject.TaskDependency, ByVal useGuid As Boolean)
         Try
-            If useGuid Then
-                Me.PredecessorTaskID = CObj(msDependency.From).Guid.ToString()
-                Me.SuccessorTaskID = CObj(msDependency.To).Guid.ToString()
-            Else
-                Me.PredecessorTaskID = msDependency.From.UniqueID.ToString
-                Me.SuccessorTaskID = msDependency.To.UniqueID.ToString
-            End If
+            Me.PredecessorTaskID = TaskKey(msDependency.From, useGuid)
+            Me.SuccessorTaskID = TaskKey(msDependency.To, useGuid)
 
             Select Case msDependency.Type
                 Case PjTaskLinkType.pjFinishToFinish

@@ -28,11 +28,7 @@ Public Class IpmdarTaskScheduleData
             Dim dHoursPerDay As Decimal = 1
             If bDurationInDays Then dHoursPerDay = msTask.Parent.HoursPerDay
 
-            If useGuid Then
-                Me.TaskID = CObj(msTask).Guid.ToString()
-            Else
-                Me.TaskID = msTask.UniqueID.ToString
-            End If
+            Me.TaskID = TaskKey(msTask, useGuid)
             ' "None" means the task follows the project calendar.
             If msTask.Calendar = "None" Then
                 Me.CalendarID = sCalendarName
