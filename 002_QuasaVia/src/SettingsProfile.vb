@@ -171,8 +171,8 @@ Public Class SettingsProfile
     End Sub
 
     ''' <summary>
-    ''' Every *FieldID must be nonzero; -1 is accepted only for the Risk, BaseWbs and CostContract
-    ''' IDs, and each value must be a constant Project accepts.
+    ''' Every *FieldID must be nonzero; -1 (undefined) is accepted only for the Risk, BaseWbs and
+    ''' CostContract IDs, and every other value must be a constant Project accepts.
     ''' </summary>
     Function IsValid() As Boolean
 
@@ -202,6 +202,7 @@ Public Class SettingsProfile
                     ' changes which ones may stay undefined.
                     If PropertyInfo.Name.ToLower.Contains("risk") OrElse PropertyInfo.Name.ToLower.Contains("base") OrElse
                        PropertyInfo.Name.ToLower.Contains("costcontract") Then 'fields that MAY be undefined
+                        Continue For 'an undefined field has no Project constant to check
                     Else
                         result = False
                         Return result

@@ -1,8 +1,10 @@
 ' Stand-in for the host's part: what Microsoft Project and Add-in Express do when they load the add-in.
 ' It makes the Project stand-in with a small schedule, creates AddinModule, hands it the host, raises
-' WindowActivate, then clicks the ribbon button whose caption is given on the command line.
+' WindowActivate, then clicks the ribbon button whose caption is given on the command line and keeps a
+' message loop while the window that it opened is open.
 Imports AddinExpress.MSO
 Imports Microsoft.Office.Interop.MSProject
+Imports System.Windows.Threading
 
 Module Program
 
@@ -39,8 +41,22 @@ Module Program
             Console.WriteLine("No ribbon button has the caption """ & caption & """.")
             Return
         End If
-        Console.WriteLine("Clicking """ & caption & """ (enabled: " & button.Enabled & ")")
+        If Not button.Enabled Then
+            Console.WriteLine("""" & caption & """ is disabled; Project does not click a disabled button.")
+            Return
+        End If
+        Console.WriteLine("Clicking """ & caption & """")
         button.RaiseOnClick()
+        RunMessageLoop(addin)
+    End Sub
+
+    ''' <summary>Project keeps a message loop: it runs while a window that the add-in opened is open.</summary>
+    Private Sub RunMessageLoop(addin As QuasaVia.AddinModule)
+        Dim shown = addin.ViewWindowManager.AllForms.OfType(Of System.Windows.Window)().FirstOrDefault()
+        If shown Is Nothing Then Return
+        Dim frame As New DispatcherFrame()
+        AddHandler shown.Closed, Sub() frame.Continue = False
+        Dispatcher.PushFrame(frame)
     End Sub
 
 End Module

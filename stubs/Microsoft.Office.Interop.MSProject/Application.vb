@@ -105,9 +105,21 @@ Namespace Microsoft.Office.Interop.MSProject
             ActiveCell.Task = rows.FirstOrDefault()
         End Sub
 
-        ''' <summary>Selects every row of the active project.</summary>
+        ''' <summary>Selects every row of the active project that the applied filter shows.</summary>
         Public Function SelectSheet() As Boolean
-            SelectTasks(ActiveProject.Rows.ToList())
+            SelectTasks(ActiveProject.Rows.Where(AddressOf Shown).ToList())
+            Return True
+        End Function
+
+        ''' <summary>Whether the applied filter shows a task: its "equals" and "does not equal" lines must all hold.</summary>
+        Private Function Shown(row As Task) As Boolean
+            Dim lines As List(Of Object()) = Nothing
+            If row Is Nothing OrElse Not Filters.TryGetValue(ActiveProject.CurrentFilter, lines) Then Return True
+            For Each line As Object() In lines
+                Dim text As String = row.GetField(FieldNameToFieldConstant(If(CStr(line(0)) = "", CStr(line(1)), CStr(line(0)))))
+                If CStr(line(2)) = "equals" AndAlso text <> CStr(line(3)) Then Return False
+                If CStr(line(2)) = "does not equal" AndAlso text = CStr(line(3)) Then Return False
+            Next
             Return True
         End Function
 

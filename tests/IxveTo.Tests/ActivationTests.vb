@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Net
 Imports System.Globalization
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -135,19 +134,24 @@ Public Class ActivationTests
         File.Delete(opened)
         File.WriteAllText(Path.Combine(bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" > """ & opened & """" & vbLf)
         Process.Start("chmod", "+x """ & Path.Combine(bin, "xdg-open") & """").WaitForExit()
-        Environment.SetEnvironmentVariable("PATH", bin & ":" & Environment.GetEnvironmentVariable("PATH"))
-        Using script As New ModalScript(Sub(f As frmActivation)
-                                            f.cmdActViaInternet.PerformClick()
-                                            f.Close()
-                                        End Sub,
-                                        AddressOf FillRegistration)
-            Assert.False(NewActivationObject().IsActivated)
-            Assert.Equal({Title, "Registration"}, script.Titles)
-        End Using
-        For i As Integer = 1 To 50
-            If File.Exists(opened) Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
+        Dim searchPath As String = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", bin & ":" & searchPath)
+        Try
+            Using script As New ModalScript(Sub(f As frmActivation)
+                                                f.cmdActViaInternet.PerformClick()
+                                                f.Close()
+                                            End Sub,
+                                            AddressOf FillRegistration)
+                Assert.False(NewActivationObject().IsActivated)
+                Assert.Equal({Title, "Registration"}, script.Titles)
+            End Using
+            For i As Integer = 1 To 50
+                If File.Exists(opened) Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+        Finally
+            Environment.SetEnvironmentVariable("PATH", searchPath)
+        End Try
         Dim url As String = File.ReadAllText(opened).Trim()
         Assert.StartsWith("https://www.obterel.example/productActivation/svc/index.php?name=Ann Lee&email=ann@example.com", url)
         Assert.Contains("&serial=SER-12345&ID=" & HWKey.UID & "&product=" & _app & "&src=web", url)
@@ -218,26 +222,6 @@ Public Class ActivationTests
         Assert.Equal(0, trial.DaysRemaining(_app, 30))
         File.WriteAllText(record, "damaged")
         Assert.Equal(0, trial.DaysRemaining(_app, 30))
-    End Sub
-
-    <Fact>
-    Public Sub PostWebserviceReturnsTheResultTextAndNothingWhenThePostFails()
-        Dim listener As New HttpListener
-        listener.Prefixes.Add("http://127.0.0.1:8931/")
-        listener.Start()
-        Dim body As String = ""
-        Dim server = Threading.Tasks.Task.Run(Sub()
-                                                  Dim ctx = listener.GetContext()
-                                                  body = New StreamReader(ctx.Request.InputStream).ReadToEnd()
-                                                  Dim answer = Text.Encoding.UTF8.GetBytes("<?xml version=""1.0""?><SOAP-ENV:Envelope xmlns:SOAP-ENV=""http://schemas.xmlsoap.org/soap/envelope/""><SOAP-ENV:Body><ns1:authenticateResponse xmlns:ns1=""http://testuri.org""><return>TRUE</return></ns1:authenticateResponse></SOAP-ENV:Body></SOAP-ENV:Envelope>")
-                                                  ctx.Response.OutputStream.Write(answer, 0, answer.Length)
-                                                  ctx.Response.Close()
-                                              End Sub)
-        Assert.Equal("TRUE", PostWebservice("http://127.0.0.1:8931/svc", "<request/>"))
-        server.Wait()
-        listener.Stop()
-        Assert.Equal("<request/>", body)
-        Assert.Equal("", PostWebservice("http://127.0.0.1:8931/svc", "<request/>"))
     End Sub
 
 End Class

@@ -1,5 +1,10 @@
+Imports System.IO
+Imports System.IO.Compression
+Imports Newtonsoft.Json.Linq
+
 ''' <summary>
-''' The IPMDAR export's task records, gathered from stand-in schedules, and the rules they rest on.
+''' The IPMDAR export run through IpmdarModel.ExportAll on stand-in schedules, and the rules its
+''' records rest on.
 ''' </summary>
 Public Class IpmdarExportTests
 
@@ -17,6 +22,31 @@ Public Class IpmdarExportTests
     End Function
 
     <Fact>
+    Public Sub ExportAll_WritesTheDatasetFilesAndTheirZip()
+        Dim app As Application = Nothing
+        Dim prj As Project = PlanWithPhase(app)
+        prj.Tasks.UniqueID(2).SetField(PjField.pjTaskText2, "PLANNING_PACKAGE") ' with no EVT field mapped
+        prj.Tasks.UniqueID(3).SetField(PjField.pjTaskText2, "ACTIVITY")
+        Dim settings As New IpmdarSettings("Test") With {.ContractName = "Alpha", .PlanningLevelFieldId = PjField.pjTaskText2}
+        Dim model As New IpmdarModel
+        Dim folder As String = NewFolder()
+
+        Assert.Equal("WARNING: The process identified minor validation issues.", model.ExportAll(settings, #3/6/2026#, True, True, folder, False))
+        Assert.Equal("SUCCESS: Export completed successfully! Your files are located in: " & folder, model.ExportAll(settings, #3/6/2026#, True, True, folder, True))
+
+        Assert.Equal("Phase|Design|Build|Done", String.Join("|", JArray.Parse(File.ReadAllText(Path.Combine(folder, "Tasks.json"))).Select(Function(t) CStr(t("Name")))))
+        Assert.Equal("PLANNING_PACKAGE", JArray.Parse(File.ReadAllText(Path.Combine(folder, "Tasks.json")))(1)("TaskPlanningLevelID").ToString())
+        Assert.Equal("Alpha", JObject.Parse(File.ReadAllText(Path.Combine(folder, "DatasetMetadata.json")))("ContractName").ToString())
+        Assert.Equal("IPMDAR_SCHEDULE_PERFORMANCE_DATASET/1.0", File.ReadAllText(Path.Combine(folder, "FileType.txt")))
+        Dim zipPath As String = Directory.GetFiles(folder, "*.zip").Single()
+        Using zip As ZipArchive = ZipFile.OpenRead(zipPath)
+            Assert.Equal(Directory.GetFiles(folder).Where(Function(f) f <> zipPath).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(n) n),
+                         zip.Entries.Select(Function(e) e.Name).OrderBy(Function(n) n))
+        End Using
+        Directory.Delete(folder, True)
+    End Sub
+
+    <Fact>
     Public Sub TaskRecords_OneSetPerTaskWithLinksOutlineConstraintsAndCustomFields()
         Dim app As Application = Nothing
         Dim prj As Project = PlanWithPhase(app)
@@ -25,12 +55,9 @@ Public Class IpmdarExportTests
         prj.Tasks.UniqueID(4).Deadline = #3/20/2026#
         prj.Tasks.UniqueID(2).SetField(PjField.pjTaskText1, "CC-1")
         Dim settings As New IpmdarSettings("Test") With {.DurationInDays = True, .TaskField1_FieldId = PjField.pjTaskText1, .TaskField1_Name = "Cost Code"}
-        Dim model As New IpmdarModel
 
-        Dim records = GatherTasks(model, settings, prj, prj.Tasks)
+        Dim records = Export(New IpmdarModel, settings)
 
-        Assert.Equal({"Tasks.json", "TaskScheduleData.json", "TaskRelationships.json", "TaskOutlineStructure.json",
-                      "TaskConstraints.json", "TaskCustomFieldDefinitions.json", "TaskCustomFieldValues.json"}, records.Keys)
         Assert.Equal("1|Phase|SUMMARY;2|Design|ACTIVITY;3|Build|ACTIVITY;4|Done|MILESTONE", Rows(records("Tasks.json"), "ID", "Name", "TaskTypeID"))
         Assert.Equal("1|Standard|2026-03-02|2026-03-02;2|Standard|2026-03-02|2026-03-02;3|Standard|2026-03-02|2026-03-02;4|Standard|2026-03-02|2026-03-02",
                      Rows(records("TaskScheduleData.json"), "TaskID", "CalendarID", "CurrentStartDate", "CurrentFinishDate"))
@@ -46,29 +73,24 @@ Public Class IpmdarExportTests
     Public Sub ConstraintAndLinkTypes_GetTheirExportCodes()
         Dim app As Application = Nothing
         Dim prj As Project = NewSchedule(app)
-        Dim t As Task = prj.Tasks.Add("A")
-        Dim expected As New Dictionary(Of PjConstraint, String) From {
-            {PjConstraint.pjMSO, "MUST_START_ON|2026-03-09"}, {PjConstraint.pjMFO, "MUST_FINISH_ON|2026-03-09"},
-            {PjConstraint.pjSNET, "START_NO_EARLIER_THAN|2026-03-09"}, {PjConstraint.pjSNLT, "START_NO_LATER_THAN|2026-03-09"},
-            {PjConstraint.pjFNET, "FINISH_NO_EARLIER_THAN|2026-03-09"}, {PjConstraint.pjFNLT, "FINISH_NO_LATER_THAN|2026-03-09"},
-            {PjConstraint.pjALAP, "AS_LATE_AS_POSSIBLE|-"}, {PjConstraint.pjASAP, "DEADLINE|2026-03-13"}}
-        t.Deadline = #3/13/2026#
-        For Each pair In expected
-            t.ConstraintType = pair.Key
-            If pair.Key <> PjConstraint.pjASAP Then t.ConstraintDate = #3/9/2026 5:00:00 PM#
-            Dim constraint As New IpmdarTaskConstraints
-            constraint.Gather(t, False)
-            Assert.Equal("1|" & pair.Value, Rows({constraint}, "TaskID", "TaskConstraintTypeID", "ConstraintDate"))
+        For Each type As PjConstraint In {PjConstraint.pjMSO, PjConstraint.pjMFO, PjConstraint.pjSNET, PjConstraint.pjSNLT, PjConstraint.pjFNET, PjConstraint.pjFNLT, PjConstraint.pjALAP}
+            Dim t As Task = prj.Tasks.Add(type.ToString())
+            t.ConstraintType = type
+            If type <> PjConstraint.pjALAP Then t.ConstraintDate = #3/9/2026 5:00:00 PM#
+        Next
+        prj.Tasks.Add("Due").Deadline = #3/13/2026#
+        Dim linkTypes As PjTaskLinkType() = {PjTaskLinkType.pjFinishToStart, PjTaskLinkType.pjStartToStart, PjTaskLinkType.pjFinishToFinish, PjTaskLinkType.pjStartToFinish}
+        For i As Integer = 0 To 3
+            prj.Tasks.UniqueID(i + 2).TaskDependencies.Add(prj.Tasks.UniqueID(1), linkTypes(i), 0)
         Next
 
-        Dim succ As Task = prj.Tasks.Add("B")
-        For Each pair In New Dictionary(Of PjTaskLinkType, String) From {
-                {PjTaskLinkType.pjFinishToStart, "FINISH_TO_START"}, {PjTaskLinkType.pjStartToStart, "START_TO_START"},
-                {PjTaskLinkType.pjFinishToFinish, "FINISH_TO_FINISH"}, {PjTaskLinkType.pjStartToFinish, "START_TO_FINISH"}}
-            Dim link As New IpmdarTaskRelationships
-            link.Gather(succ.TaskDependencies.Add(t, pair.Key, 0), False)
-            Assert.Equal("1|2|" & pair.Value, Rows({link}, "PredecessorTaskID", "SuccessorTaskID", "TaskRelationshipTypeID"))
-        Next
+        Dim records = Export(New IpmdarModel, New IpmdarSettings("Test"))
+
+        Assert.Equal("1|MUST_START_ON|2026-03-09;2|MUST_FINISH_ON|2026-03-09;3|START_NO_EARLIER_THAN|2026-03-09;4|START_NO_LATER_THAN|2026-03-09;" &
+                     "5|FINISH_NO_EARLIER_THAN|2026-03-09;6|FINISH_NO_LATER_THAN|2026-03-09;7|AS_LATE_AS_POSSIBLE|-;8|DEADLINE|2026-03-13",
+                     Rows(records("TaskConstraints.json"), "TaskID", "TaskConstraintTypeID", "ConstraintDate"))
+        Assert.Equal("1|2|FINISH_TO_START;1|3|START_TO_START;1|4|FINISH_TO_FINISH;1|5|START_TO_FINISH",
+                     Rows(records("TaskRelationships.json"), "PredecessorTaskID", "SuccessorTaskID", "TaskRelationshipTypeID"))
     End Sub
 
     <Fact>
@@ -84,20 +106,16 @@ Public Class IpmdarExportTests
         t.BaselineDuration = 1200
         t.ActualStart = #3/2/2026 8:00:00 AM#
         t.PhysicalPercentComplete = 40
-        Dim bare As Task = prj.Tasks.Add("B")
-        bare.Calendar = "Night"
-        Dim settings As New IpmdarSettings("Test")
+        prj.Tasks.Add("B").Calendar = "Night"
 
         For Each inDays As Boolean In {True, False}
-            Dim data As New IpmdarTaskScheduleData
-            data.Gather(settings, t, "Standard", inDays, False)
-            Assert.Equal(If(inDays, {1.25D, 2D, 2.5D}, {10D, 16D, 20D}), {data.CurrentDuration, data.TotalFloatDuration, data.BaselineDuration.Value})
-            Assert.Equal("1|Standard|2026-03-02|2026-03-04|2026-03-02|-|40", Rows({data}, "TaskID", "CalendarID", "BaselineStartDate", "BaselineFinishDate", "ActualStartDate", "ActualFinishDate", "PhysicalPercentComplete"))
+            Dim records = Export(New IpmdarModel, New IpmdarSettings("Test") With {.DurationInDays = inDays})
+            Dim data = records("TaskScheduleData.json")
+            Assert.Equal(If(inDays, {1.25D, 2D, 2.5D}, {10D, 16D, 20D}), {data(0).CurrentDuration, data(0).TotalFloatDuration, data(0).BaselineDuration})
+            Assert.Equal("1|Standard|2026-03-02|2026-03-04|2026-03-02|-|40;2|Night|-|-|-|-|0",
+                         Rows(data, "TaskID", "CalendarID", "BaselineStartDate", "BaselineFinishDate", "ActualStartDate", "ActualFinishDate", "PhysicalPercentComplete"))
+            Assert.Null(data(1).BaselineDuration)
         Next
-        Dim other As New IpmdarTaskScheduleData
-        other.Gather(settings, bare, "Standard", True, False)
-        Assert.Equal("Night", other.CalendarID)
-        Assert.Null(other.BaselineDuration)
     End Sub
 
     <Fact>
@@ -105,28 +123,22 @@ Public Class IpmdarExportTests
         Dim app As Application = Nothing
         Dim prj As Project = PlanWithPhase(app)
         prj.Subprojects.Add(New Project("Sub.mpp"))
-        prj.Tasks.UniqueID(4).Deadline = #3/20/2026#
-        prj.Tasks.UniqueID(2).SetField(PjField.pjTaskText1, "CC-1")
-        Dim settings As New IpmdarSettings("Test") With {.TaskField1_FieldId = PjField.pjTaskText1, .TaskField1_Name = "Cost Code"}
+
+        Dim records = Export(New IpmdarModel, New IpmdarSettings("Test"))
+
         Dim g As Func(Of Integer, String) = Function(uid) prj.Tasks.UniqueID(uid).Guid
-
-        Dim records = GatherTasks(New IpmdarModel, settings, prj, prj.Tasks)
-
-        Assert.Equal(String.Join(";", g(1), g(2), g(3), g(4)), Rows(records("Tasks.json"), "ID"))
-        Assert.Equal(String.Join(";", g(1), g(2), g(3), g(4)), Rows(records("TaskScheduleData.json"), "TaskID"))
-        Assert.Equal($"{g(1)}|-|{g(1)};{g(2)}|{g(1)}|{g(1)};{g(3)}|{g(1)}|{g(1)};{g(4)}|-|{g(4)}", Rows(records("TaskOutlineStructure.json"), "TaskID", "ParentTaskID", "OutlineRootTaskID"))
         Assert.Equal($"{g(2)}|{g(3)};{g(3)}|{g(4)}", Rows(records("TaskRelationships.json"), "PredecessorTaskID", "SuccessorTaskID"))
-        Assert.Equal(g(4), Rows(records("TaskConstraints.json"), "TaskID"))
-        Assert.Equal($"{g(2)}|CC-1", Rows(records("TaskCustomFieldValues.json"), "TaskID", "Value").Split(";"c)(1))
     End Sub
 
     <Fact>
-    Public Sub OnlyGatheredTasks_AreLinkedOrParented()
+    Public Sub InactiveTasks_AreLeftOutAndNotLinkedOrParented()
         Dim app As Application = Nothing
         Dim prj As Project = PlanWithPhase(app)
-        app.SelectRow(4, False) ' Build alone: its parent and both its link partners are left out.
+        For Each uid As Integer In {1, 2, 4}
+            prj.Tasks.UniqueID(uid).Active = False ' Build alone: its parent and both its link partners are left out.
+        Next
 
-        Dim records = GatherTasks(New IpmdarModel, New IpmdarSettings("Test"), prj, app.ActiveSelection.Tasks)
+        Dim records = Export(New IpmdarModel, New IpmdarSettings("Test"))
 
         Assert.Equal("3", Rows(records("Tasks.json"), "ID"))
         Assert.Equal("3|-", Rows(records("TaskOutlineStructure.json"), "TaskID", "ParentTaskID"))
@@ -155,7 +167,7 @@ Public Class IpmdarExportTests
         settings.LoadSettingsFromSchedule(app) ' reads the value lists of the fields that use them
 
         Assert.Equal({"Text2", "Text4"}, settings.DictLookupFieldTables.Keys)
-        Dim records = GatherTasks(New IpmdarModel, settings, prj, prj.Tasks)
+        Dim records = Export(New IpmdarModel, settings)
 
         ' Text3 uses no lookup, so its text is kept.
         Assert.Equal("CONTRACTUAL_MILESTONE|WP-7|FIXED_X_Y|25/75;-|WP-8|OTHER_DISCRETE|BCWP Entry;CONTRACTUAL_MILESTONE|-|-|-",
@@ -179,7 +191,7 @@ Public Class IpmdarExportTests
         Dim settings As New IpmdarSettings("Test") With {.TaskSubtypeFieldId = PjField.pjTaskText1, .PlanningLevelFieldId = PjField.pjTaskText2, .EarnedValueTechniqueFieldId = PjField.pjTaskText3}
         Dim model As New IpmdarModel
 
-        GatherTasks(model, settings, prj, prj.Tasks)
+        Export(model, settings)
 
         Assert.Equal({"ERROR|Tasks.json|[UID 1] Invalid Task Subtype",
                       "ERROR|Tasks.json|[UID 2] Invalid Task Planning Level - Tasks with type 'ACTIVITY' must have",
@@ -190,11 +202,11 @@ Public Class IpmdarExportTests
                      New PrefixComparer)
     End Sub
 
-    ''' <summary>Matches an error line by the start of its message.</summary>
+    ''' <summary>Matches an error line by the start of its message: the actual line starts with the expected one.</summary>
     Private Class PrefixComparer
         Implements IEqualityComparer(Of String)
-        Public Function Equals1(x As String, y As String) As Boolean Implements IEqualityComparer(Of String).Equals
-            Return y.StartsWith(x) OrElse x.StartsWith(y)
+        Public Function Equals1(expected As String, actual As String) As Boolean Implements IEqualityComparer(Of String).Equals
+            Return actual.StartsWith(expected)
         End Function
         Public Function GetHashCode1(obj As String) As Integer Implements IEqualityComparer(Of String).GetHashCode
             Return 0

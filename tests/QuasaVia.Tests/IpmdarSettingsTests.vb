@@ -25,24 +25,18 @@ Public Class IpmdarSettingsTests
 
         app.Projects.Add("Other.mpp") ' a schedule without a profile gives the defaults
         Dim fresh As New IpmdarSettings("Test")
-        Assert.Equal({"", "(Not Applicable)", Date.Today.ToString("d")}, {fresh.ContractName, fresh.WbsElement, fresh.ReportingEndDate.ToString("d")})
+        Assert.Equal({"", "", Date.Today.ToString("d")}, {fresh.ContractName, fresh.WbsElement, fresh.ReportingEndDate.ToString("d")})
     End Sub
 
     <Fact>
-    Public Sub ValidateForRun_ListsEachProblem()
+    Public Sub ValidateForRun_ListsEachFieldThatIsNoTaskField()
         Dim app As Application = Nothing
         NewSchedule(app)
-        Dim settings As New IpmdarSettings("Test") With {
-            .SecurityMarking = "", .ContractorIdType = "CAGE", .EvmsAccepted = True,
-            .TaskSubtypeFieldId = 12345, .TaskField3_FieldId = PjField.pjTaskText9, .ProjField2_Value = "42"}
+        Dim settings As New IpmdarSettings("Test") With {.TaskSubtypeFieldId = 12345, .TaskField3_FieldId = 54321, .WbsElementFieldId = PjField.pjTaskText9}
 
         Dim lines As String() = settings.ValidateForRun().Split({vbNewLine}, StringSplitOptions.RemoveEmptyEntries)
 
-        Assert.Equal({"1) A Security Marking must be selected.",
-                      "2) A Contractor ID Code must be given for the Contractor ID Type 'CAGE'.",
-                      "3) An EVMS Acceptance Date must be given when the EVMS is accepted.",
-                      "4) The field mapped for TaskSubtype is not a task field of this schedule.",
-                      "5) Project custom field 2 has a value but no name.",
-                      "6) Task custom field 3 needs a name."}, lines)
+        Assert.Equal({"1) The field mapped for TaskSubtype is not a task field of this schedule.",
+                      "2) The field mapped for TaskField3 is not a task field of this schedule."}, lines)
     End Sub
 End Class

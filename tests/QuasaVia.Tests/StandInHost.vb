@@ -13,18 +13,26 @@ Public Module StandInHost
         app = New Application
         Dim prj As Project = app.Projects.Add("Plan.mpp")
         prj.ProjectStart = #3/2/2026 8:00:00 AM#
+        prj.StatusDate = #3/6/2026 5:00:00 PM#
         Dim host As AddinModule = FormatterServices.GetUninitializedObject(GetType(AddinModule))
         host.HostApplication = app
         GetType(AddinExpress.MSO.ADXAddinModule).GetField("_currentInstance", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, host)
         Return prj
     End Function
 
-    ''' <summary>Runs IpmdarModel.GatherAllTaskData and returns its records by export file name.</summary>
-    Public Function GatherTasks(model As IpmdarModel, settings As IpmdarSettings, prj As Project, msTasks As Tasks) As Dictionary(Of String, Object)
-        ' As ExportAll resets the export lists before gathering.
-        ReDim model._exportNames(0)
-        ReDim model._exportObjects(0)
-        GetType(IpmdarModel).GetMethod("GatherAllTaskData", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(model, {settings, prj, msTasks})
+    ''' <summary>A new, empty folder under the temporary folder.</summary>
+    Public Function NewFolder() As String
+        Return IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "QuasaVia" & Guid.NewGuid().ToString("N"))).FullName
+    End Function
+
+    ''' <summary>
+    ''' Runs IpmdarModel.ExportAll as the export window runs it once the user has accepted the
+    ''' warnings, into a new folder, and returns the records that it gathered by export file name.
+    ''' </summary>
+    Public Function Export(model As IpmdarModel, settings As IpmdarSettings) As Dictionary(Of String, Object)
+        Dim folder As String = NewFolder()
+        model.ExportAll(settings, #3/6/2026#, settings.DurationInDays, True, folder, True)
+        IO.Directory.Delete(folder, True)
         Dim records As New Dictionary(Of String, Object)
         For i As Integer = 0 To UBound(model._exportNames)
             records.Add(model._exportNames(i), model._exportObjects(i))

@@ -221,6 +221,9 @@ Public Class ImportStatusModel
                 FormatResultsReport(wsResults, lStatusCount, lResultsArrCount) ' formats the statused rows in the results work sheet
             End If
 
+            ' Removes the original-value columns (and the one after them) that only
+            ' FindCriticalIssues needed, while their indices still hold.
+            wsResults.Range(wsResults.Cells(1, iOgASCol), wsResults.Cells(1, iOgPCCol + 1)).EntireColumn.Clear()
             ClearIssueDataColumns(wsResults)
             With wsResults
                 .Range(.Cells(3, 1), .Cells(lStatusCount, iUIDCol - 1)).HorizontalAlignment = XlHAlign.xlHAlignLeft
@@ -229,9 +232,6 @@ Public Class ImportStatusModel
                 .Range(.Cells(3, iOosResCol), .Cells(lStatusCount, iOosResCol)).HorizontalAlignment = XlHAlign.xlHAlignLeft
                 .Columns.AutoFit()
                 .Range(.Cells(1, iASBridevikCol), .Cells(1, iPCImsCol)).ColumnWidth = 16
-                ' Removes the original-value columns (and the one after them) that only
-                ' FindCriticalIssues needed.
-                .Range(.Cells(1, iOgASCol), .Cells(1, iOgPCCol + 1)).EntireColumn.Clear()
                 .Cells(1, 1).Select()
             End With
 

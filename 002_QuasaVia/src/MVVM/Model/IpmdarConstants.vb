@@ -68,13 +68,6 @@ Namespace MVVM.Model
         ''' is parsed with the current culture and written as year-month-day with zero-padded month
         ''' and day, dropping any time.
         ''' </summary>
-        ''' <summary>
-        ''' The key of a task in the export: its Guid when subprojects are exported, else its Unique ID.
-        ''' </summary>
-        Public Function TaskKey(ByVal msTask As Microsoft.Office.Interop.MSProject.Task, ByVal useGuid As Boolean) As String
-            If useGuid Then Return CObj(msTask).Guid.ToString()
-            Return msTask.UniqueID.ToString
-        End Function
         Public Function FormatDate(sValue As String) As String
             Dim returnDate As Date = Nothing
             If IsDate(sValue) Then
@@ -83,6 +76,14 @@ Namespace MVVM.Model
             Else
                 FormatDate = Nothing
             End If
+        End Function
+
+        ''' <summary>
+        ''' The key of a task in the export: its Guid when subprojects are exported, else its Unique ID.
+        ''' </summary>
+        Public Function TaskKey(ByVal msTask As Microsoft.Office.Interop.MSProject.Task, ByVal useGuid As Boolean) As String
+            If useGuid Then Return CObj(msTask).Guid.ToString()
+            Return msTask.UniqueID.ToString
         End Function
 
         ''' <summary>

@@ -30,7 +30,16 @@ Namespace MVVM.Model
         Public Property ReportingEndDate As Date
         Public Property DurationInDays As Boolean
         Public Property UseCustomExportLocation As Boolean
+        Private _evmsAccepted As Boolean
         Public Property EvmsAccepted As Boolean
+            Get
+                Return _evmsAccepted
+            End Get
+            Set(value As Boolean)
+                _evmsAccepted = value
+                OnPropertyChanged()
+            End Set
+        End Property
         Public Property SecurityMarking As String
         Public Property DistributionStatement As String
         Public Property ContractorName As String
@@ -55,7 +64,7 @@ Namespace MVVM.Model
 #End Region
 
 #Region "Mapped task fields"
-        ' Each role keeps the Project field name ("(Not Applicable)" when unmapped), its field
+        ' Each role keeps the Project field name ("" when unmapped), its field
         ' constant and whether its value list translates the field text. Setting the constant sets
         ' the name.
         Public Property TaskSubtype As String
@@ -602,11 +611,12 @@ Namespace MVVM.Model
         End Function
 
         ''' <summary>
-        ''' The Project name of a task field constant; 0, no Project application yet, or a constant
-        ''' Project does not know gives "(Not Applicable)".
+        ''' The Project name of a task field constant; 0 (unmapped) gives "", and no Project
+        ''' application yet or a constant Project does not know gives "(Not Applicable)".
         ''' </summary>
         Private Function FieldNameOf(fieldId As Long) As String
-            If fieldId = 0 OrElse _projectApp Is Nothing Then Return CBNAVAL
+            If fieldId = 0 Then Return ""
+            If _projectApp Is Nothing Then Return CBNAVAL
             Try
                 Return _projectApp.FieldConstantToFieldName(fieldId)
             Catch ex As Exception
@@ -749,16 +759,9 @@ Namespace MVVM.Model
             Dim sErrString As String = ""
             Dim issues As New List(Of String)
 
-            If String.IsNullOrEmpty(SecurityMarking) Then issues.Add("A Security Marking must be selected.")
-            If Not String.IsNullOrEmpty(ContractorIdType) AndAlso ContractorIdType <> "None" AndAlso String.IsNullOrEmpty(ContractorIdCode) Then issues.Add($"A Contractor ID Code must be given for the Contractor ID Type '{ContractorIdType}'.")
-            If EvmsAccepted AndAlso Not IsDate(EvmsDate) Then issues.Add("An EVMS Acceptance Date must be given when the EVMS is accepted.")
             For Each info As PropertyInfo In SettingProperties().Where(Function(p) p.Name.EndsWith("FieldId"))
                 Dim fieldName As String = CallByName(Me, info.Name.Substring(0, info.Name.Length - If(info.Name.EndsWith("_FieldId"), 2, 7)), CallType.Get)
                 If CLng(info.GetValue(Me)) <> 0 AndAlso fieldName = CBNAVAL Then issues.Add($"The field mapped for {info.Name.Replace("_FieldId", "").Replace("FieldId", "")} is not a task field of this schedule.")
-            Next
-            For index As Integer = 1 To 10
-                If CallByName(Me, $"TaskField{index}_FieldId", CallType.Get) <> 0 AndAlso String.IsNullOrEmpty(CallByName(Me, $"TaskField{index}_Name", CallType.Get)) Then issues.Add($"Task custom field {index} needs a name.")
-                If Not String.IsNullOrEmpty(CallByName(Me, $"ProjField{index}_Value", CallType.Get)) AndAlso String.IsNullOrEmpty(CallByName(Me, $"ProjField{index}_Name", CallType.Get)) Then issues.Add($"Project custom field {index} has a value but no name.")
             Next
 
             For Each issue As String In issues

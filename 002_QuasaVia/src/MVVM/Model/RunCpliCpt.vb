@@ -175,12 +175,12 @@ Public Class RunCpliCpt
 
             ' ActiveSelection.Tasks keeps the order it had when selected, so the sheet is selected
             ' again after sorting.
-            ProjectApp.Sort("Finish")
+            ProjectApp.Sort("Finish", False)
 
             '3. Store the task with the last baseline finish
             ProjectApp.SelectSheet()
             oFilteredTasks = ProjectApp.ActiveSelection.Tasks
-            ' The Tasks collection is 1-based; this is the first row of the sorted sheet.
+            ' The Tasks collection is 1-based; the first row of the sheet sorted descending finishes last.
             tskLastIncompleteCriticalTask = oFilteredTasks(1)
 
             '4. Store the task with the latest baseline finish date for calculating the Remaining Duration of the milestone

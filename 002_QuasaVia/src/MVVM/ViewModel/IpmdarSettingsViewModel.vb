@@ -176,9 +176,9 @@ Namespace MVVM.ViewModel
 
             ' Add contractor ID type options
             ContractorIdTypes.Clear()
-            ContractorIdTypes.Add("CAGE")
-            ContractorIdTypes.Add("DUNS")
-            ContractorIdTypes.Add("DUNS+4")
+            ContractorIdTypes.Add(ContractorIDCode.CAGE)
+            ContractorIdTypes.Add(ContractorIDCode.DUNS)
+            ContractorIdTypes.Add(ContractorIDCode.DUNS_PLUS_4)
         End Sub
 
 #End Region
