@@ -165,11 +165,6 @@ Namespace AddinExpress.MSO
         Public Sub RaiseWindowActivate(hostObj As Object)
             RaiseEvent WindowActivate(Me, hostObj)
         End Sub
-
-        ''' <summary>Raised by the host before the application closes.</summary>
-        Public Sub RaiseApplicationBeforeClose(Optional info As Object = Nothing)
-            RaiseEvent ApplicationBeforeClose(Me, info)
-        End Sub
     End Class
 
     Public Class ADXKeyboardShortcut

@@ -5,7 +5,6 @@ Namespace Microsoft.Office.Core
 
     Public Enum MsoDocProperties
         msoPropertyTypeNumber = 1
-        msoPropertyTypeBoolean = 2
         msoPropertyTypeDate = 3
         msoPropertyTypeString = 4
         msoPropertyTypeFloat = 5
@@ -13,13 +12,11 @@ Namespace Microsoft.Office.Core
 
     Public Enum MsoAutomationSecurity
         msoAutomationSecurityLow = 1
-        msoAutomationSecurityByUI = 2
         msoAutomationSecurityForceDisable = 3
     End Enum
 
     Public Class DocumentProperty
         Private _value As Object
-        Friend Owner As DocumentProperties
 
         Public Property Name As String
         Public Property Type As MsoDocProperties
@@ -32,17 +29,12 @@ Namespace Microsoft.Office.Core
             Set(value As Object)
                 Select Case Type
                     Case MsoDocProperties.msoPropertyTypeNumber : _value = CInt(value)
-                    Case MsoDocProperties.msoPropertyTypeBoolean : _value = CBool(value)
                     Case MsoDocProperties.msoPropertyTypeDate : _value = CDate(value)
                     Case MsoDocProperties.msoPropertyTypeFloat : _value = CDbl(value)
                     Case Else : _value = CStr(value)
                 End Select
             End Set
         End Property
-
-        Public Sub Delete()
-            Owner.Items.Remove(Me)
-        End Sub
     End Class
 
     Public Class DocumentProperties
@@ -50,18 +42,13 @@ Namespace Microsoft.Office.Core
 
         Friend ReadOnly Items As New List(Of DocumentProperty)
 
-        ''' <summary>By name (case-insensitive) or by 1-based position; throws ArgumentException for a name it lacks.</summary>
+        ''' <summary>By name (case-insensitive); throws ArgumentException for a name it lacks.</summary>
         Default Public ReadOnly Property Item(Index As Object) As DocumentProperty
             Get
-                If TypeOf Index Is String Then
-                    For Each prop As DocumentProperty In Items
-                        If String.Equals(prop.Name, CStr(Index), StringComparison.OrdinalIgnoreCase) Then Return prop
-                    Next
-                    Throw New ArgumentException("Invalid procedure call or argument: no document property named '" & CStr(Index) & "'.")
-                End If
-                Dim position As Integer = CInt(Index)
-                If position < 1 OrElse position > Items.Count Then Throw New ArgumentException("Invalid procedure call or argument.")
-                Return Items(position - 1)
+                For Each prop As DocumentProperty In Items
+                    If String.Equals(prop.Name, CStr(Index), StringComparison.OrdinalIgnoreCase) Then Return prop
+                Next
+                Throw New ArgumentException("Invalid procedure call or argument: no document property named '" & CStr(Index) & "'.")
             End Get
         End Property
 
@@ -76,7 +63,7 @@ Namespace Microsoft.Office.Core
             For Each prop As DocumentProperty In Items
                 If String.Equals(prop.Name, Name, StringComparison.OrdinalIgnoreCase) Then Throw New ArgumentException("A document property named '" & Name & "' already exists.")
             Next
-            Dim added As New DocumentProperty With {.Name = Name, .LinkToContent = LinkToContent, .Owner = Me,
+            Dim added As New DocumentProperty With {.Name = Name, .LinkToContent = LinkToContent,
                 .Type = If(Type Is Nothing, MsoDocProperties.msoPropertyTypeString, CType(Type, MsoDocProperties))}
             added.Value = Value
             Items.Add(added)

@@ -145,10 +145,9 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        ''' <summary>A sheet by position (from 1) or by name.</summary>
+        ''' <summary>A sheet by position (from 1).</summary>
         Default Public ReadOnly Property Item(Index As Object) As Object
             Get
-                If TypeOf Index Is String Then Return _book.SheetFor(_book.Book.Worksheet(CStr(Index)))
                 Return _book.SheetFor(_book.Book.Worksheet(CInt(Index)))
             End Get
         End Property

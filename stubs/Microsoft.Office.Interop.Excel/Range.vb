@@ -12,8 +12,6 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
 
     Public Class Range
-        Private Const xlShiftToRight As Integer = -4161
-        Private Const xlShiftToLeft As Integer = -4159
         Private Const xlCellTypeLastCell As Integer = 11
 
         Friend ReadOnly Sheet As Worksheet
@@ -159,18 +157,10 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         ''' <summary>Hides whole columns (or whole rows); other ranges cannot be hidden.</summary>
-        Public Property Hidden As Boolean
-            Get
-                Return If(WholeColumns, Sheet.Sheet.Column(C1).IsHidden, Sheet.Sheet.Row(R1).IsHidden)
-            End Get
+        Public WriteOnly Property Hidden As Boolean
             Set(value As Boolean)
-                If WholeColumns Then
-                    If value Then Sheet.Sheet.Columns(C1, C2).Hide() Else Sheet.Sheet.Columns(C1, C2).Unhide()
-                ElseIf WholeRows Then
-                    If value Then Sheet.Sheet.Rows(R1, R2).Hide() Else Sheet.Sheet.Rows(R1, R2).Unhide()
-                Else
-                    Throw New InvalidOperationException("Unable to set the Hidden property: the range is not whole rows or columns.")
-                End If
+                If Not WholeColumns Then Throw New InvalidOperationException("Unable to set the Hidden property: the range is not whole columns.")
+                If value Then Sheet.Sheet.Columns(C1, C2).Hide() Else Sheet.Sheet.Columns(C1, C2).Unhide()
             End Set
         End Property
 
@@ -213,34 +203,21 @@ Namespace Microsoft.Office.Interop.Excel
             Return New Range(Sheet, used.R2, used.C2, used.R2, used.C2, RangeMode.Cells)
         End Function
 
-        ''' <summary>Inserts whole rows or columns, or shifts cells down (or right with xlShiftToRight).</summary>
+        ''' <summary>Inserts whole rows, or else whole columns.</summary>
         Public Sub Insert(Optional Shift As Object = Nothing, Optional CopyOrigin As Object = Nothing)
             If WholeRows Then
                 Sheet.Sheet.Row(R1).InsertRowsAbove(R2 - R1 + 1)
                 ShiftFormats(R1, R2 - R1 + 1, 0, 0)
-            ElseIf WholeColumns Then
+            Else
                 Sheet.Sheet.Column(C1).InsertColumnsBefore(C2 - C1 + 1)
                 ShiftFormats(0, 0, C1, C2 - C1 + 1)
-            ElseIf Shift IsNot Nothing AndAlso CInt(Shift) = xlShiftToRight Then
-                Cells.InsertColumnsBefore(C2 - C1 + 1)
-            Else
-                Cells.InsertRowsAbove(R2 - R1 + 1)
             End If
         End Sub
 
-        ''' <summary>Deletes whole rows or columns, or shifts cells up (or left with xlShiftToLeft).</summary>
+        ''' <summary>Deletes whole columns.</summary>
         Public Sub Delete(Optional Shift As Object = Nothing)
-            If WholeColumns Then
-                Sheet.Sheet.Columns(C1, C2).Delete()
-                ShiftFormats(0, 0, C1, -(C2 - C1 + 1))
-            ElseIf WholeRows Then
-                Sheet.Sheet.Rows(R1, R2).Delete()
-                ShiftFormats(R1, -(R2 - R1 + 1), 0, 0)
-            ElseIf Shift IsNot Nothing AndAlso CInt(Shift) = xlShiftToLeft Then
-                Cells.Delete(XLShiftDeletedCells.ShiftCellsLeft)
-            Else
-                Cells.Delete(XLShiftDeletedCells.ShiftCellsUp)
-            End If
+            Sheet.Sheet.Columns(C1, C2).Delete()
+            ShiftFormats(0, 0, C1, -(C2 - C1 + 1))
         End Sub
 
         ''' <summary>Moves the kept formatting with inserted (count &gt; 0) or deleted (count &lt; 0) rows or columns.</summary>
@@ -433,12 +410,6 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Class FormatConditions
         Friend ReadOnly Items As New List(Of FormatCondition)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
 
         ''' <summary>The conditions from 1.</summary>
         Default Public ReadOnly Property Item(Index As Object) As FormatCondition

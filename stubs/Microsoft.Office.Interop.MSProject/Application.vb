@@ -231,12 +231,6 @@ Namespace Microsoft.Office.Interop.MSProject
             Return found
         End Function
 
-        Public Function CustomFieldRename(FieldID As PjCustomField, NewName As String, Optional Description As Object = Nothing) As Boolean
-            FieldNames.FieldName(CType(CInt(FieldID), PjField))
-            ActiveProject.CustomFieldNames(CInt(FieldID)) = NewName
-            Return True
-        End Function
-
         ''' <summary>Adds an entry to a custom field's value list in the active project.</summary>
         Public Function CustomFieldValueListAdd(FieldID As PjCustomField, Value As Object, Optional Description As Object = Nothing) As Boolean
             Dim key As Integer = CInt(FieldID)

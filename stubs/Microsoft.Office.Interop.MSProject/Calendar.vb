@@ -118,12 +118,6 @@ Namespace Microsoft.Office.Interop.MSProject
             End Get
         End Property
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Days.Count
-            End Get
-        End Property
-
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return Days.GetEnumerator()
         End Function

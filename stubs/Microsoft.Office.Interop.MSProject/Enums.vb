@@ -176,14 +176,11 @@ Namespace Microsoft.Office.Interop.MSProject
 
     Public Enum PjFieldType
         pjTask = 0
-        pjResource = 1
-        pjProject = 2
     End Enum
 
-    ''' <summary>Custom field IDs; the same numbers as the PjField members of the custom fields.</summary>
+    ''' <summary>Custom field IDs; the same numbers as the PjField members of the custom fields (Visual Basic needs one member).</summary>
     Public Enum PjCustomField
         pjCustomTaskText1 = PjField.pjTaskText1
-        pjCustomTaskNumber1 = PjField.pjTaskNumber1
     End Enum
 
     Public Enum PjCalculation
@@ -203,16 +200,12 @@ Namespace Microsoft.Office.Interop.MSProject
     End Enum
 
     Public Enum PjEditionType
-        pjEditionStandard = 0
         pjEditionProfessional = 1
     End Enum
 
     Public Enum PjViewScreen
         pjGantt = 1
-        pjNetwork = 2
         pjTaskSheet = 13
-        pjCalendar = 17
-        pjResourceSheet = 7
     End Enum
 
     Public Enum PjValueListItem

@@ -95,7 +95,6 @@ Namespace Microsoft.Office.Interop.MSProject
     End Class
 
     Public Class Projects
-        Implements IEnumerable
         Friend ReadOnly Items As New List(Of Project)
         Private ReadOnly _application As _MSProject
 
@@ -103,23 +102,14 @@ Namespace Microsoft.Office.Interop.MSProject
             _application = application
         End Sub
 
-        ''' <summary>By full name or name (case-insensitive), or by 1-based position.</summary>
+        ''' <summary>By full name or name (case-insensitive).</summary>
         Default Public ReadOnly Property Item(Index As Object) As Project
             Get
-                If TypeOf Index Is String Then
-                    For Each p As Project In Items
-                        If String.Equals(p.FullName, CStr(Index), StringComparison.OrdinalIgnoreCase) OrElse
-                           String.Equals(p.Name, CStr(Index), StringComparison.OrdinalIgnoreCase) Then Return p
-                    Next
-                    Throw New ArgumentException("The argument value is not valid: no open project '" & CStr(Index) & "'.")
-                End If
-                Return Items(CInt(Index) - 1)
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
+                For Each p As Project In Items
+                    If String.Equals(p.FullName, CStr(Index), StringComparison.OrdinalIgnoreCase) OrElse
+                       String.Equals(p.Name, CStr(Index), StringComparison.OrdinalIgnoreCase) Then Return p
+                Next
+                Throw New ArgumentException("The argument value is not valid: no open project '" & CStr(Index) & "'.")
             End Get
         End Property
 
@@ -129,10 +119,6 @@ Namespace Microsoft.Office.Interop.MSProject
             Items.Add(added)
             _application.ActiveProject = added
             Return added
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.ToList().GetEnumerator()
         End Function
     End Class
 
@@ -144,12 +130,6 @@ Namespace Microsoft.Office.Interop.MSProject
     Public Class Subprojects
         Implements IEnumerable
         Friend ReadOnly Items As New List(Of Subproject)
-
-        Default Public ReadOnly Property Item(Index As Integer) As Subproject
-            Get
-                Return Items(Index - 1)
-            End Get
-        End Property
 
         Public ReadOnly Property Count As Integer
             Get
@@ -173,22 +153,13 @@ Namespace Microsoft.Office.Interop.MSProject
         Implements IEnumerable
         Friend ReadOnly Items As New List(Of Calendar)
 
-        ''' <summary>By name, or by 1-based position; throws for a name it lacks.</summary>
+        ''' <summary>By name; throws for a name it lacks.</summary>
         Default Public ReadOnly Property Item(Index As Object) As Calendar
             Get
-                If TypeOf Index Is String Then
-                    For Each c As Calendar In Items
-                        If String.Equals(c.Name, CStr(Index), StringComparison.OrdinalIgnoreCase) Then Return c
-                    Next
-                    Throw New ArgumentException("The argument value is not valid: no calendar '" & CStr(Index) & "'.")
-                End If
-                Return Items(CInt(Index) - 1)
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
+                For Each c As Calendar In Items
+                    If String.Equals(c.Name, CStr(Index), StringComparison.OrdinalIgnoreCase) Then Return c
+                Next
+                Throw New ArgumentException("The argument value is not valid: no calendar '" & CStr(Index) & "'.")
             End Get
         End Property
 

@@ -10,7 +10,6 @@ Namespace Microsoft.Office.Interop.MSProject
     Public Class Task
         Friend ReadOnly Project As Project
         Friend ReadOnly IsProjectSummary As Boolean
-        Friend ReadOnly Splits As New List(Of Tuple(Of Date, Date))
         Private ReadOnly _fields As New Dictionary(Of PjField, Object)
         Private ReadOnly _dates As New Dictionary(Of String, Date)
         Private _start As Date
@@ -75,10 +74,6 @@ Namespace Microsoft.Office.Interop.MSProject
 
         Public Sub OutlineIndent()
             OutlineLevel += 1
-        End Sub
-
-        Public Sub OutlineOutdent()
-            OutlineLevel -= 1
         End Sub
 
         ''' <summary>Expands the task in the view; nothing to show here.</summary>
@@ -293,21 +288,11 @@ Namespace Microsoft.Office.Interop.MSProject
             End Set
         End Property
 
-        ''' <summary>Splits the task: no work from StartSplitOn to EndSplitOn.</summary>
-        Public Sub Split(StartSplitOn As Object, EndSplitOn As Object)
-            Splits.Add(Tuple.Create(CDate(StartSplitOn), CDate(EndSplitOn)))
-            Splits.Sort(Function(a, b) a.Item1.CompareTo(b.Item1))
-        End Sub
-
+        ''' <summary>The task is never split here: one part from Start to Finish.</summary>
         Public ReadOnly Property SplitParts As SplitParts
             Get
                 Dim parts As New SplitParts
-                Dim from As Object = Start
-                For Each gap In Splits
-                    parts.Parts.Add(New SplitPart With {.Start = from, .Finish = gap.Item1})
-                    from = gap.Item2
-                Next
-                parts.Parts.Add(New SplitPart With {.Start = from, .Finish = Finish})
+                parts.Parts.Add(New SplitPart With {.Start = Start, .Finish = Finish})
                 Return parts
             End Get
         End Property
@@ -450,15 +435,9 @@ Namespace Microsoft.Office.Interop.MSProject
             Me.Rows = rows
         End Sub
 
-        ''' <summary>By position, or by name when given text that is not a number.</summary>
+        ''' <summary>By position.</summary>
         Default Public ReadOnly Property Item(Index As Object) As Task
             Get
-                If TypeOf Index Is String AndAlso Not IsNumeric(Index) Then
-                    For Each t As Task In Rows
-                        If t IsNot Nothing AndAlso t.Name = CStr(Index) Then Return t
-                    Next
-                    Throw New ArgumentException("The argument value is not valid: no task named '" & CStr(Index) & "'.")
-                End If
                 Dim position As Integer = CInt(Index)
                 If position < 1 OrElse position > Rows.Count Then Throw New ArgumentException("The argument value is not valid: no row " & position & ".")
                 Return Rows(position - 1)
@@ -508,10 +487,6 @@ Namespace Microsoft.Office.Interop.MSProject
         Public Property Type As PjTaskLinkType = PjTaskLinkType.pjFinishToStart
         ''' <summary>Working minutes.</summary>
         Public Property Lag As Integer
-
-        Public Sub Delete()
-            From.Project.Dependencies.Remove(Me)
-        End Sub
     End Class
 
     ''' <summary>The links of one task, both those it is the successor of and those it is the predecessor of.</summary>
@@ -526,18 +501,6 @@ Namespace Microsoft.Office.Interop.MSProject
         Private ReadOnly Property Links As List(Of TaskDependency)
             Get
                 Return _owner.Project.Dependencies.Where(Function(d) d.From Is _owner OrElse d.To Is _owner).ToList()
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(Index As Integer) As TaskDependency
-            Get
-                Return Links(Index - 1)
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Links.Count
             End Get
         End Property
 
@@ -560,7 +523,6 @@ Namespace Microsoft.Office.Interop.MSProject
 
     ''' <summary>The working parts of a task, 1-based; a task never split has one part.</summary>
     Public Class SplitParts
-        Implements IEnumerable
         Friend ReadOnly Parts As New List(Of SplitPart)
 
         Default Public ReadOnly Property Item(Index As Integer) As SplitPart
@@ -574,10 +536,6 @@ Namespace Microsoft.Office.Interop.MSProject
                 Return Parts.Count
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Parts.GetEnumerator()
-        End Function
     End Class
 
 End Namespace

@@ -6,7 +6,6 @@ Imports System.Windows.Forms
 Namespace Microsoft.WindowsAPICodePack.Dialogs
 
     Public Enum CommonFileDialogResult
-        None = 0
         Ok = 1
         Cancel = 2
     End Enum

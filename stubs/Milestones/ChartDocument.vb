@@ -12,22 +12,11 @@ Namespace Milestones
         Private _currentPage As Integer = 1
         Private _closed As Boolean
 
-        ''' <summary>The chart file this document was opened from.</summary>
-        Public ReadOnly Property FullName As String
-        ''' <summary>The 16 values last handed to SetInternetPublishingOptions, in order.</summary>
-        Public ReadOnly Property InternetPublishingOptions As Object()
-
-        Public Sub New(fullName As String)
-            Me.FullName = fullName
-        End Sub
-
         Public Sub SetInternetPublishingOptions(option1 As Object, option2 As Object, option3 As Object, option4 As Object,
                                                 option5 As Object, option6 As Object, option7 As Object, option8 As Object,
                                                 option9 As Object, option10 As Object, option11 As Object, option12 As Object,
                                                 option13 As Object, option14 As Object, option15 As Object, option16 As Object)
-            CheckOpen()
-            _InternetPublishingOptions = {option1, option2, option3, option4, option5, option6, option7, option8,
-                                          option9, option10, option11, option12, option13, option14, option15, option16}
+            CheckOpen() ' nothing is published here
         End Sub
 
         Public Function GetNumberOfPages() As Integer

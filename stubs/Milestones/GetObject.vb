@@ -12,7 +12,7 @@ Namespace QuasaVia
         Public Function GetObject(Optional PathName As String = Nothing, Optional [Class] As String = Nothing) As Object
             If [Class] Is Nothing AndAlso Not String.IsNullOrEmpty(PathName) AndAlso File.Exists(PathName) AndAlso
                Path.GetExtension(PathName).StartsWith(".ml", StringComparison.OrdinalIgnoreCase) Then
-                Return New Milestones.ChartDocument(PathName)
+                Return New Milestones.ChartDocument()
             End If
             Return Interaction.GetObject(PathName, [Class])
         End Function

@@ -6,13 +6,9 @@ Namespace Scripting
 
     Public Enum IOMode
         ForReading = 1
-        ForWriting = 2
-        ForAppending = 8
     End Enum
 
     Public Enum Tristate
-        TristateUseDefault = -2
-        TristateTrue = -1
         TristateFalse = 0
     End Enum
 
@@ -51,9 +47,7 @@ Namespace Scripting
         End Sub
 
         Public Function OpenAsTextStream(Optional ioMode As IOMode = IOMode.ForReading, Optional format As Tristate = Tristate.TristateFalse) As TextStream
-            Dim enc As Text.Encoding = If(format = Tristate.TristateTrue, Text.Encoding.Unicode, Text.Encoding.Default)
-            If ioMode = IOMode.ForReading Then Return New TextStream(New StreamReader(_path, enc))
-            Return New TextStream(New StreamWriter(_path, ioMode = IOMode.ForAppending, enc))
+            Return New TextStream(New StreamReader(_path, Text.Encoding.Default))
         End Function
 
     End Class
