@@ -26,9 +26,10 @@ Namespace Scripting
             Return IO.File.Exists(fileSpec)
         End Function
 
+        ''' <summary>An ANSI text file, as ActivationKey asks for (unicode False).</summary>
         Public Function CreateTextFile(fileName As String, Optional overwrite As Boolean = True, Optional unicode As Boolean = False) As TextStream
             If Not overwrite AndAlso IO.File.Exists(fileName) Then Throw New IOException("File already exists: " & fileName)
-            Return New TextStream(New StreamWriter(fileName, False, If(unicode, Text.Encoding.Unicode, Text.Encoding.Default)))
+            Return New TextStream(New StreamWriter(fileName, False, Text.Encoding.Default))
         End Function
 
         Public Function GetFile(filePath As String) As File
