@@ -34,8 +34,9 @@ Public Class IpmdarExportTests
         Assert.Equal("WARNING: The process identified minor validation issues.", model.ExportAll(settings, #3/6/2026#, True, True, folder, False))
         Assert.Equal("SUCCESS: Export completed successfully! Your files are located in: " & folder, model.ExportAll(settings, #3/6/2026#, True, True, folder, True))
 
-        Assert.Equal("Phase|Design|Build|Done", String.Join("|", JArray.Parse(File.ReadAllText(Path.Combine(folder, "Tasks.json"))).Select(Function(t) CStr(t("Name")))))
-        Assert.Equal("PLANNING_PACKAGE", JArray.Parse(File.ReadAllText(Path.Combine(folder, "Tasks.json")))(1)("TaskPlanningLevelID").ToString())
+        Dim tasks As JArray = JArray.Parse(File.ReadAllText(Path.Combine(folder, "Tasks.json")))
+        Assert.Equal("Phase|Design|Build|Done", String.Join("|", tasks.Select(Function(t) CStr(t("Name")))))
+        Assert.Equal("PLANNING_PACKAGE", tasks(1)("TaskPlanningLevelID").ToString())
         Assert.Equal("Alpha", JObject.Parse(File.ReadAllText(Path.Combine(folder, "DatasetMetadata.json")))("ContractName").ToString())
         Assert.Equal("IPMDAR_SCHEDULE_PERFORMANCE_DATASET/1.0", File.ReadAllText(Path.Combine(folder, "FileType.txt")))
         Dim zipPath As String = Directory.GetFiles(folder, "*.zip").Single()
