@@ -120,9 +120,9 @@ Public Class AddinModule
         End Get
     End Property
     ''' <summary>
-    ''' Reads the settings profile from the active project. A Keywords value of "BRIDEVIK:Alpha" yields
-    ''' "Alpha", stores it in the BRIDEVIK_Profile custom property and removes "BRIDEVIK:Alpha" from Keywords,
-    ''' so later calls read the custom property instead.
+    ''' Reads the settings profile from the active project. A Keywords value of "Draft BRIDEVIK:Alpha" yields
+    ''' "Alpha" (the word after the tag), stores it in the BRIDEVIK_Profile custom property and removes
+    ''' "BRIDEVIK:Alpha" from Keywords, so later calls read the custom property instead.
     ''' </summary>
     Public Function GetProfileTag() As String
         'function to get bridevik_profile tag from keywords in active project. Note bridevik_profile must also be saved in File Properties
@@ -131,7 +131,7 @@ Public Class AddinModule
         Try
             sKeywords = HostApplication.ActiveProject.BuiltinDocumentProperties.Item("Keywords").value
             If sKeywords <> "" And InStr(sKeywords, "BRIDEVIK:") > 0 Then
-                sProfile = Replace(sKeywords, "BRIDEVIK:", "")
+                sProfile = Split(Mid(sKeywords, InStr(sKeywords, "BRIDEVIK:") + Len("BRIDEVIK:")), " ")(0)
                 Common.SetCustomDocumentProperty("BRIDEVIK_Profile", sProfile, Microsoft.Office.Core.MsoDocProperties.msoPropertyTypeString)
                 HostApplication.ActiveProject.BuiltinDocumentProperties.item("Keywords").value = Replace(HostApplication.ActiveProject.BuiltinDocumentProperties.item("Keywords").value, "BRIDEVIK:" & sProfile, "")
                 Return sProfile

@@ -17,6 +17,6 @@ Public Class BcrLogicIssue
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return If(Me.UID, 0).GetHashCode() Xor If(Me.Cause, "").GetHashCode()
+        Return If(Me.UID, "").GetHashCode() Xor If(Me.Cause, "").GetHashCode()
     End Function
 End Class

@@ -76,9 +76,13 @@ Namespace Microsoft.Office.Interop.MSProject
             OutlineLevel += 1
         End Sub
 
-        ''' <summary>Expands the task in the view; nothing to show here.</summary>
+        ''' <summary>Expands the task in the view; here it is only noted in SubtasksShown.</summary>
         Public Sub OutlineShowSubTasks()
+            SubtasksShown = True
         End Sub
+
+        ''' <summary>Whether the task's outline was expanded (OutlineShowSubTasks called).</summary>
+        Public Property SubtasksShown As Boolean
 
         Public ReadOnly Property OutlineParent As Task
             Get

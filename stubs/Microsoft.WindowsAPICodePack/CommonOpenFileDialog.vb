@@ -11,6 +11,7 @@ Namespace Microsoft.WindowsAPICodePack.Dialogs
     End Enum
 
     Public Class CommonOpenFileDialog
+        Implements IDisposable
 
         Public Property InitialDirectory As String
         Public Property IsFolderPicker As Boolean
@@ -28,6 +29,10 @@ Namespace Microsoft.WindowsAPICodePack.Dialogs
                 Return CommonFileDialogResult.Ok
             End Using
         End Function
+
+        ''' <summary>The dialog is made and freed inside ShowDialog, so nothing is held here.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
 End Namespace

@@ -177,6 +177,22 @@ Public Class IpmdarExportTests
     End Sub
 
     <Fact>
+    Public Sub EvtField_WithLookup_GivesTechniqueAndDetailFromTheLabel()
+        Dim app As Application = Nothing
+        Dim prj As Project = NewSchedule(app)
+        app.CustomFieldValueListAdd(PjField.pjTaskText5, "2", "25/75")
+        app.CustomFieldValueListAdd(PjField.pjTaskText5, "B", "BE")
+        prj.Tasks.Add("T").SetField(PjField.pjTaskText5, "2")
+        prj.Tasks.Add("U").SetField(PjField.pjTaskText5, "B")
+        Dim settings As New IpmdarSettings("Test") With {.EarnedValueTechniqueFieldId = PjField.pjTaskText5, .EarnedValueTechnique_UseLookup = True}
+        settings.LoadSettingsFromSchedule(app)
+
+        Dim records = Export(New IpmdarModel, settings)
+
+        Assert.Equal("FIXED_X_Y|25/75;OTHER_DISCRETE|BCWP Entry", Rows(records("Tasks.json"), "EarnedValueTechniqueID", "OtherEarnedValueTechnique"))
+    End Sub
+
+    <Fact>
     Public Sub Validation_CollectsTaskAndScheduleErrorsInMasterList()
         Dim app As Application = Nothing
         Dim prj As Project = NewSchedule(app)

@@ -23,4 +23,16 @@ Public Class SettingsProfileTests
         read.MajorEventFieldID = 12345 ' no field of Project
         Assert.False(read.IsValid())
     End Sub
+
+    <Fact>
+    Public Sub ProfileTag_TakenFromKeywordsIntoTheScheduleOnce()
+        Dim app As Application = Nothing
+        Dim prj As Project = NewSchedule(app)
+        prj.BuiltinDocumentProperties("Keywords").Value = "Draft BRIDEVIK:Alpha"
+
+        Assert.Equal("Alpha", AddinModule.CurrentInstance.GetProfileTag())
+        Assert.Equal("Draft ", prj.BuiltinDocumentProperties("Keywords").Value)
+        Assert.Equal("Alpha", prj.CustomDocumentProperties("BRIDEVIK_Profile").Value)
+        Assert.Equal("Alpha", AddinModule.CurrentInstance.GetProfileTag()) ' now read from the custom property
+    End Sub
 End Class

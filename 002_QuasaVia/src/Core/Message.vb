@@ -60,11 +60,14 @@ Friend Module Message
             Dim previousState As Microsoft.Office.Core.MsoAutomationSecurity = projectApp.AutomationSecurity
             'Lower security level
             projectApp.AutomationSecurity = Microsoft.Office.Core.MsoAutomationSecurity.msoAutomationSecurityForceDisable
-            'Open prospective schedule in read only
-            projectApp.FileOpenEx(ResourceFile,
-                                  ReadOnly:=True)
-            'Return security level back to previous not sure if this makes a difference
-            projectApp.AutomationSecurity = previousState
+            Try
+                'Open prospective schedule in read only
+                projectApp.FileOpenEx(ResourceFile,
+                                      ReadOnly:=True)
+            Finally
+                'Return security level back to previous, also when the file fails to open
+                projectApp.AutomationSecurity = previousState
+            End Try
             'Work with schedule and close
             Return projectApp.Projects(ResourceFile)
 
@@ -115,6 +118,9 @@ Friend Module Message
                                          End Sub)
         Catch ex As System.Exception
 
+        Finally
+            ' Lets go of the window's handle, which the dialog only needed as its owner.
+            parentWindow.ReleaseHandle()
         End Try
 
         Return whFile
@@ -134,24 +140,27 @@ Friend Module Message
 
         Try
             parentView.Dispatcher.Invoke(Sub()
-                                             Dim saveDialog As New System.Windows.Forms.SaveFileDialog()
-                                             saveDialog.Title = title
-                                             saveDialog.Filter = fileFilter
-                                             saveDialog.FilterIndex = filterIndex
+                                             Using saveDialog As New System.Windows.Forms.SaveFileDialog()
+                                                 saveDialog.Title = title
+                                                 saveDialog.Filter = fileFilter
+                                                 saveDialog.FilterIndex = filterIndex
 
-                                             If Not String.IsNullOrEmpty(initialFullFileName) Then
-                                                 saveDialog.InitialDirectory = IO.Path.GetDirectoryName(initialFullFileName)
-                                                 saveDialog.FileName = IO.Path.GetFileName(initialFullFileName)
-                                             End If
+                                                 If Not String.IsNullOrEmpty(initialFullFileName) Then
+                                                     saveDialog.InitialDirectory = IO.Path.GetDirectoryName(initialFullFileName)
+                                                     saveDialog.FileName = IO.Path.GetFileName(initialFullFileName)
+                                                 End If
 
-                                             parentWindow.AssignHandle(New System.Windows.Interop.WindowInteropHelper(parentView).Handle)
+                                                 parentWindow.AssignHandle(New System.Windows.Interop.WindowInteropHelper(parentView).Handle)
 
-                                             If saveDialog.ShowDialog(parentWindow) = System.Windows.Forms.DialogResult.OK Then
-                                                 selectedFile = saveDialog.FileName
-                                             End If
+                                                 If saveDialog.ShowDialog(parentWindow) = System.Windows.Forms.DialogResult.OK Then
+                                                     selectedFile = saveDialog.FileName
+                                                 End If
+                                             End Using
                                          End Sub)
         Catch ex As System.Exception
             Return selectedFile
+        Finally
+            parentWindow.ReleaseHandle()
         End Try
 
         Return selectedFile
@@ -166,21 +175,22 @@ Friend Module Message
         'Create
         Dim userFolder As String
 
-        Dim dlg As New CommonOpenFileDialog
-        If Not String.IsNullOrWhiteSpace(initialDirectory) Then
-            userFolder = initialDirectory
-        Else
-            userFolder = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory)
-        End If
-        dlg.InitialDirectory = userFolder
-        dlg.IsFolderPicker = True
-        dlg.Title = diagogTitle
+        Using dlg As New CommonOpenFileDialog
+            If Not String.IsNullOrWhiteSpace(initialDirectory) Then
+                userFolder = initialDirectory
+            Else
+                userFolder = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory)
+            End If
+            dlg.InitialDirectory = userFolder
+            dlg.IsFolderPicker = True
+            dlg.Title = diagogTitle
 
-        If dlg.ShowDialog = CommonFileDialogResult.Ok Then
-            Return dlg.FileName
-        Else
-            Return ""
-        End If
+            If dlg.ShowDialog = CommonFileDialogResult.Ok Then
+                Return dlg.FileName
+            Else
+                Return ""
+            End If
+        End Using
     End Function
 
 End Module

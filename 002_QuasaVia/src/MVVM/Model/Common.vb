@@ -194,8 +194,8 @@ Namespace MVVM.Model
                 Dim fileDetails As System.IO.FileInfo = New System.IO.FileInfo(fullFileName)
                 Dim folderPath As String = fileDetails.DirectoryName
                 Dim extension As String = fileDetails.Extension
-                ' For example, "report.xlsx" gives "report".
-                Dim nameNoExt As String = Replace(fileDetails.Name, extension, "")
+                ' For example, "report.xlsx" gives "report" and "report.xlsx.xlsx" gives "report.xlsx".
+                Dim nameNoExt As String = System.IO.Path.GetFileNameWithoutExtension(fileDetails.Name)
                 Dim CopyName As String = fullFileName
 
                 Dim CopyCount As Integer = 1
@@ -339,8 +339,12 @@ Namespace MVVM.Model
         Public Sub ExpandToTask(ByVal findTask As Microsoft.Office.Interop.MSProject.Task)
             Try
                 If findTask Is Nothing Then Exit Sub
-                ' For a top-level task, its own subtasks are shown.
-                If findTask.OutlineParent Is Nothing Then findTask.OutlineShowSubTasks()
+                ' For a top-level task (its parent is the project summary task), its own
+                ' subtasks are shown and nothing above it can hide it.
+                If findTask.OutlineParent Is Nothing OrElse findTask.OutlineParent.UniqueID = 0 Then
+                    findTask.OutlineShowSubTasks()
+                    Exit Sub
+                End If
 
                 Dim parentTasks As New List(Of Microsoft.Office.Interop.MSProject.Task)
 
@@ -352,12 +356,14 @@ Namespace MVVM.Model
                     Exit Sub
                 Loop
 
-                ' Collects ancestors from the nearest one upward and stops before the top-level
-                ' one.
+                ' Collects ancestors from the nearest one upward, then the top-level one, which is
+                ' expanded itself.
                 Do While evalTask.OutlineParent.UniqueID > 0
                     parentTasks.Add(evalTask)
                     evalTask = evalTask.OutlineParent
                 Loop
+                parentTasks.Add(evalTask)
+                evalTask.OutlineShowSubTasks()
 
                 Dim targetParentLocation = findTask.OutlineNumber
                 For Each parentTask In parentTasks

@@ -138,8 +138,8 @@ Public Class ExportBcrModel
             End If
 
             If Not String.IsNullOrEmpty(task.EVT) Then
-                ' The EVT is matched as text within this pipe-separated list.
-                If Not "PP|0/100|10/90|25/75|40/60|50/50|60/40|75/25|90/10|PC|LOE|MW|BE|AE|MWPC".Contains(task.EVT) Then
+                ' The EVT must be a whole entry of this pipe-separated list.
+                If Not "PP|0/100|10/90|25/75|40/60|50/50|60/40|75/25|90/10|PC|LOE|MW|BE|AE|MWPC".Split("|"c).Contains(task.EVT) Then
                     AddIssue(taskIssues, task, "Activity with an unknown, invalid EVT.")
                     Continue For
                 ElseIf task.IsMilestone Then
@@ -484,7 +484,7 @@ Public Class ExportBcrModel
         Dim escRiskId As String
         Dim exportLine As String
         Dim utf8NoBom As New UTF8Encoding(False)
-        Dim outputFile As StreamWriter
+        Dim outputFile As StreamWriter = Nothing
         Dim sCalendar As String
         Dim nTaskOLevel As Integer
         Dim lTaskID As Long
@@ -605,7 +605,7 @@ Public Class ExportBcrModel
                     ' whose outline numbers contain the root. Level is then exported relative to
                     ' that run. Example: root 3.2 at level 2 exports 0, and its child 3.2.1
                     ' exports 1.
-                    If bt.OutlineNumber <> outlineRoot And InStr(bt.OutlineNumber, outlineRoot & ".") = 0 Then
+                    If bt.OutlineNumber <> outlineRoot And InStr(bt.OutlineNumber, outlineRoot & ".") <> 1 Then
                         outlineRoot = bt.OutlineNumber
                         nTaskOLevel = CInt(bt.OutlineLevel)
                         lTaskID = bt.ID
@@ -654,7 +654,7 @@ Public Class ExportBcrModel
                                       Trim(EscapeChars(bt.Name)) & """,""" &
                                       Trim(EscapeChars(bt.EVT)) & """,""" &
                                       Trim(EscapeChars(CStr(Math.Round(CDbl(bt.CamPercentComplete) / 100, 4)))) & """,""" &
-                                      Trim(EscapeChars(escBaseWbs)) & """,""" &
+                                      Trim(escBaseWbs) & """,""" &
                                       Trim(EscapeChars(bt.MlsId)) & """,""" &
                                       Trim(EscapeChars(bt.MlsWeight)) & """,""" &
                                       Trim(EscapeChars(Format(bt.BaselineStart, EXPDATEFMT))) & """,""" &
@@ -665,7 +665,7 @@ Public Class ExportBcrModel
                                       Trim(EscapeChars(bt.UniqueIDSuccs)) & """,""" &
                                       Trim(EscapeChars(bt.Exemption)) & """,""" &
                                       Trim(EscapeChars(sCalendar)) & """,""" &
-                                      Trim(EscapeChars(escRiskId)) & """"
+                                      Trim(escRiskId) & """"
                     outputFile.WriteLine(exportLine)
 
                 End If
@@ -680,6 +680,8 @@ Public Class ExportBcrModel
         Catch ex As Exception
             Throw ex
         Finally
+            ' A cancelled or failed export still lets go of the file.
+            If outputFile IsNot Nothing Then outputFile.Close()
             ' Errors from the progress reset are ignored so that they never replace an exception
             ' already propagating.
             Try

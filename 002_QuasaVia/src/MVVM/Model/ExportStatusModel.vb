@@ -352,8 +352,9 @@ Namespace MVVM.Model
                     End If
 
                     ' An empty EVT passes this check, so milestone rows without an EVT still get
-                    ' the date, weight and parent checks below.
-                    If Not "PP|0/100|10/90|25/75|40/60|50/50|60/40|75/25|90/10|PC|LOE|MW|BE|AE|MWPC".Contains(t.EVT) Then
+                    ' the date, weight and parent checks below. Any other EVT must be a whole
+                    ' entry of the list.
+                    If t.EVT <> "" AndAlso Not "PP|0/100|10/90|25/75|40/60|50/50|60/40|75/25|90/10|PC|LOE|MW|BE|AE|MWPC".Split("|"c).Contains(t.EVT) Then
                         issues.Add(New StatusLogicIssue(t.ID, t.UID, "The assigned earned value technique of '" & t.EVT & "' is invalid"))
                     Else
                         forecastComplete = If(t.ActualFinish.HasValue, Format(t.ActualFinish, DATE_FORMAT), String.Empty)
@@ -418,8 +419,9 @@ Namespace MVVM.Model
                                 issues.Add(New StatusLogicIssue(t.ID, t.UID, "Milestone not summarized by a task with EVT of MW or MWPC."))
                             End If
                         End If
-                        If t.Summary = False Then
-                            ' Only non-summary tasks are checked against the status date. A
+                        If t.Summary = False AndAlso IsDate(statusDate) Then
+                            ' Only non-summary tasks are checked against the status date, and only
+                            ' when the project has one (an unset one reads "NA"). A
                             ' missing actual for a past forecast date ends this task's checks. An
                             ' Actual Finish is compared only when the Actual Start is not beyond
                             ' the status date.

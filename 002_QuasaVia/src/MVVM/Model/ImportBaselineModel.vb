@@ -167,7 +167,7 @@ Namespace MVVM.Model
                             ' Numeric exemption fields never receive blanks or text: both become
                             ' 0. Other field types take the cell value as it is.
                             If UCase(Left(Me.ProjectApp.FieldConstantToFieldName(_settingsProfile.ExemptionsFieldID), 6)) = "NUMBER" Then
-                                If objApp.Cells(lRowIndex, COL_EXEMPT).Value = "" Then
+                                If CStr(objApp.Cells(lRowIndex, COL_EXEMPT).Value) = "" Then
                                     ' Writing 0 back to the sheet lets the IsNumeric test below
                                     ' pass, so the same 0 is set again by the final SetField.
                                     objApp.Cells(lRowIndex, COL_EXEMPT).Value = 0

@@ -182,6 +182,7 @@ Public Class ImportStatusModel
                 Message.ShowMessage(messageArgs, Nothing)
                 CType(objBook, Workbook).Close(False)
                 objExcel.Quit()
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(objExcel)
                 Return
             End If
             ' Sheet names must be unique in a workbook. This rename fails when the file already
@@ -194,6 +195,7 @@ Public Class ImportStatusModel
                 Message.ShowMessage(messageArgs, Nothing)
                 CType(objBook, Workbook).Close(False)
                 objExcel.Quit()
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(objExcel)
                 Return
             End Try
 
@@ -282,7 +284,7 @@ Public Class ImportStatusModel
             ' visible for review.
             If bError AndAlso objExcel IsNot Nothing Then
                 objExcel.DisplayAlerts = True
-                CType(objExcel.ActiveWorkbook, Workbook).Close(False)
+                If objExcel.ActiveWorkbook IsNot Nothing Then CType(objExcel.ActiveWorkbook, Workbook).Close(False)
                 objExcel.Quit()
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(objExcel)
             End If
@@ -303,7 +305,8 @@ Public Class ImportStatusModel
             Dim i As Long ' counter
             ' start from the end as depending on the options we cllear the specific columns
             With wsImport
-                lLastRow = .Cells(.Rows.Count, 1).End(XlDirection.xlUp).Row
+                ' Read from the import's UID column, which every data row fills.
+                lLastRow = .Cells(.Rows.Count, iUIDCol).End(XlDirection.xlUp).Row
                 ' With no original data, or no critical issue at or below row 3, the four analysis
                 ' columns are deleted outright.
                 If Not _hasOgData Or .Cells(.Rows.Count, iCriticalCol).End(XlDirection.xlUp).Row <= 2 Then
@@ -564,7 +567,7 @@ Public Class ImportStatusModel
                         .Cells(i, iPCImsCol).Value = oTask.GetField(_settingsProfile.CamPcFieldID) ' IMS CAMPC
 
                         ' Start setting issues
-                        If .Cells(i, iOgPCCol).Value.ToString <> oTask.GetField(_settingsProfile.CamPcFieldID).ToString Then
+                        If CStr(.Cells(i, iOgPCCol).Value) <> oTask.GetField(_settingsProfile.CamPcFieldID).ToString Then
                             arrFieldsMess.Add("Starting CAM %C")
                         End If
                         ' In VB, And binds tighter than Or, so this flags when exactly one of the
@@ -727,11 +730,12 @@ Public Class ImportStatusModel
                         If iNewDur > 0 Then
                             .Cells(iCnt, iDurCol).Value = ProjectApp.DurationFormat(iNewDur)
                         End If
-                        ' CAM PC is written to the custom field only when the cell is numeric.
+                        ' CAM PC is written to the custom field, and to physical % complete when
+                        ' that option is set, only when the cell is numeric.
                         If IsNumeric(.Cells(iCnt, iCAMPCCol).Value) Then
                             oTask.SetField(_settingsProfile.CamPcFieldID, .Cells(iCnt, iCAMPCCol).Value)
                         End If
-                        If ViewModel.SetPhysPcToCamPc Then
+                        If ViewModel.SetPhysPcToCamPc AndAlso IsNumeric(.Cells(iCnt, iCAMPCCol).Value) Then
                             oTask.PhysicalPercentComplete = .Cells(iCnt, iCAMPCCol).Value
                         End If
 

@@ -100,7 +100,7 @@ Public Class IpmdarTasks
     End Sub
 
     Public Sub Gather(ByVal settings As IpmdarSettings, ByRef msThisProject As Microsoft.Office.Interop.MSProject.Project, ByVal msTask As Microsoft.Office.Interop.MSProject.Task, ByVal useGuid As Boolean)
-        Dim fieldLabel As String
+        Dim fieldLabel As String = Nothing
         ' A VB upper bound of 10 gives 11 elements, indices 0 to 10.
         Dim fieldNames(10) As String
         Dim fieldIDs(10) As Long
@@ -183,11 +183,11 @@ Public Class IpmdarTasks
                 End Select
             Next
 
-            ' Passes the raw field text, not the lookup-resolved label, so GetOtherEVT sees the
-            ' code itself, e.g. "25/75" gives OtherEarnedValueTechnique "25/75" and "BE" gives
-            ' "BCWP Entry".
+            ' Passes the EVT label that EarnedValueTechniqueID came from (the last field read, so
+            ' lookup-resolved when the EVT field uses a lookup), e.g. "25/75" gives
+            ' OtherEarnedValueTechnique "25/75" and "BE" gives "BCWP Entry".
             If Me.EarnedValueTechniqueID = "OTHER_DISCRETE" Or Me.EarnedValueTechniqueID = "FIXED_X_Y" Then
-                Me.OtherEarnedValueTechnique = GetOtherEVT(msTask.GetField(settings.EarnedValueTechniqueFieldId))
+                Me.OtherEarnedValueTechnique = GetOtherEVT(fieldLabel)
             Else
                 Me.OtherEarnedValueTechnique = Nothing
             End If

@@ -253,7 +253,7 @@ Namespace MVVM.Model
         ''' <summary>
         ''' Export all .ml* files in the selectedFiles list to PNG format in the specified exportLocation.
         ''' PNG files will have the same filename as the Milestones files they come from, with .png as the only
-        ''' extension. This file will be overwritten if it already exists.
+        ''' extension, and " - Page n" before it when the file has more than one page. An existing PNG is overwritten.
         ''' </summary>
         ''' <param name="selectedFiles">List of files to be converted to PNG format</param>
         ''' <param name="exportLocation">Location to export PNG files to</param>
@@ -307,9 +307,9 @@ Namespace MVVM.Model
 
 
                         ml.SetCurrentPage(pageno)
-                        ' Replace swaps every occurrence of the extension text in the name, e.g.
-                        ' "Plan.mlj" gives "Plan.PNG".
-                        Dim fileName As String = Path.Combine(exportLocation, Replace(Path.GetFileName(filePath), Path.GetExtension(filePath), ".PNG"))
+                        ' Only the last extension is swapped, e.g. "Plan.mlj" gives "Plan.PNG", and page 2
+                        ' of a longer chart gives "Plan - Page 2.PNG".
+                        Dim fileName As String = Path.Combine(exportLocation, Path.GetFileNameWithoutExtension(filePath) & If(pageCount > 1, " - Page " & pageno, "") & ".PNG")
                         Try
                             ' A save failure closes the file and abandons its remaining pages.
                             ml.SaveBitmap(fileName)

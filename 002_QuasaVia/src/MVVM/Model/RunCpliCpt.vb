@@ -238,17 +238,22 @@ Public Class RunCpliCpt
             End If
 
         Catch ex As Exception
+            ' A failure after step 4 puts back the snapshotted constraints and deadlines, the
+            ' temporary one of step 8 included, as step 9 does.
+            If colMilestonesSnapshot IsNot Nothing AndAlso colMilestonesSnapshot.Count > 0 Then
+                ResetMilestones(colMilestonesSnapshot)
+            End If
             Throw ex
         End Try
         Return cpli
     End Function
     Private Function CheckCpt() As CptCheck
         Dim oIncompleteNetworkedTasks As Tasks
-        Dim tskLastIncompleteNetworkedTask As Task
+        Dim tskLastIncompleteNetworkedTask As Task = Nothing
         Dim colMilestonesSnapshot As New List(Of Milestone)
         Dim datCurrentProjectFinishDate As Date
         Dim datDeltaProjectFinish As Date
-        Dim objDurationSnapshot As Object
+        Dim objDurationSnapshot As Object = Nothing
         Dim blnDurationChanged As Boolean = False
 
         Dim cpt As New CptCheck
@@ -351,8 +356,8 @@ Public Class RunCpliCpt
                 'store, then add 600 work days to this task's duration
                 objDurationSnapshot = tskLastIncompleteNetworkedTask.Duration
                 tskLastIncompleteNetworkedTask.Duration += DaystoMins(600, ProjectApp.ActiveProject.HoursPerDay)
-                ' Set only after the change succeeds, so the catch block subtracts the 600 days
-                ' only when they were added.
+                ' Set only after the change succeeds, so the catch block puts the snapshot back
+                ' only when the duration was changed.
                 blnDurationChanged = True
 
                 ' PASS only when the new finish equals the original finish plus the same 600
@@ -389,7 +394,7 @@ Public Class RunCpliCpt
         Catch ex As Exception
             If ProjectApp IsNot Nothing Then
                 If blnDurationChanged Then
-                    ProjectApp.ActiveCell.Task.Duration -= DaystoMins(600, ProjectApp.ActiveProject.HoursPerDay)
+                    tskLastIncompleteNetworkedTask.Duration = objDurationSnapshot
                 End If
             End If
             Throw ex

@@ -86,6 +86,8 @@ Namespace MVVM.ViewModel
         ''' setter, and its own property.
         ''' </summary>
         Private Sub OnSettingsPropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
+            ' Any change to the profile is an unsaved edit until SaveCurrentProfile clears the flag.
+            IsDirty = True
             Select Case e.PropertyName
                 Case NameOf(IpmdarSettings.TaskSubtypeFieldId)
                     OnPropertyChanged(NameOf(IsTaskSubtypeLookupEnabled))
@@ -350,14 +352,15 @@ Namespace MVVM.ViewModel
         ''' <summary>
         ''' This getter has a side effect. When the mapped field cannot offer a lookup, it forces
         ''' TaskSubtype_UseLookup to False, so the profile never asks for a lookup on a field
-        ''' without a value list. Changing a UseLookup flag raises no FieldId case in
+        ''' without a value list; a flag that is already False is left alone, so merely reading the
+        ''' getter marks nothing dirty. Changing a UseLookup flag raises no FieldId case in
         ''' OnSettingsPropertyChanged, so the getter does not re-enter itself.
         ''' </summary>
         Public ReadOnly Property IsTaskSubtypeLookupEnabled As Boolean
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.TaskSubtypeFieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.TaskSubtype_UseLookup Then
                     Settings.TaskSubtype_UseLookup = False
                 End If
                 Return isEnabled
@@ -368,7 +371,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.PlanningLevelFieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.PlanningLevel_UseLookup Then
                     Settings.PlanningLevel_UseLookup = False
                 End If
 
@@ -380,7 +383,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.WbsElementFieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.WbsElement_UseLookup Then
                     Settings.WbsElement_UseLookup = False
                 End If
 
@@ -392,7 +395,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.EarnedValueTechniqueFieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.EarnedValueTechnique_UseLookup Then
                     Settings.EarnedValueTechnique_UseLookup = False
                 End If
 
@@ -404,7 +407,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.ObsAssignmentFieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.ObsAssignment_UseLookup Then
                     Settings.ObsAssignment_UseLookup = False
                 End If
 
@@ -416,7 +419,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.SowReferenceFieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.SowReference_UseLookup Then
                     Settings.SowReference_UseLookup = False
                 End If
 
@@ -428,7 +431,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.ControlAccountFieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.ControlAccount_UseLookup Then
                     Settings.ControlAccount_UseLookup = False
                 End If
 
@@ -440,7 +443,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.ImpElementFieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.ImpElement_UseLookup Then
                     Settings.ImpElement_UseLookup = False
                 End If
 
@@ -452,7 +455,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.WorkPackageIdFieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.WorkPackageId_UseLookup Then
                     Settings.WorkPackageId_UseLookup = False
                 End If
 
@@ -464,7 +467,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.SubcontractorFieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.Subcontractor_UseLookup Then
                     Settings.Subcontractor_UseLookup = False
                 End If
 
@@ -476,7 +479,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.IpmdarCommentsFieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.IpmdarComments_UseLookup Then
                     Settings.IpmdarComments_UseLookup = False
                 End If
 
@@ -492,7 +495,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.TaskField1_FieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.TaskField1_UseLookup Then
                     Settings.TaskField1_UseLookup = False
                 End If
 
@@ -504,7 +507,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.TaskField2_FieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.TaskField2_UseLookup Then
                     Settings.TaskField2_UseLookup = False
                 End If
 
@@ -516,7 +519,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.TaskField3_FieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.TaskField3_UseLookup Then
                     Settings.TaskField3_UseLookup = False
                 End If
 
@@ -528,7 +531,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.TaskField4_FieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.TaskField4_UseLookup Then
                     Settings.TaskField4_UseLookup = False
                 End If
 
@@ -540,7 +543,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.TaskField5_FieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.TaskField5_UseLookup Then
                     Settings.TaskField5_UseLookup = False
                 End If
 
@@ -552,7 +555,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.TaskField6_FieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.TaskField6_UseLookup Then
                     Settings.TaskField6_UseLookup = False
                 End If
 
@@ -564,7 +567,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.TaskField7_FieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.TaskField7_UseLookup Then
                     Settings.TaskField7_UseLookup = False
                 End If
 
@@ -576,7 +579,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.TaskField8_FieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.TaskField8_UseLookup Then
                     Settings.TaskField8_UseLookup = False
                 End If
 
@@ -588,7 +591,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.TaskField9_FieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.TaskField9_UseLookup Then
                     Settings.TaskField9_UseLookup = False
                 End If
 
@@ -600,7 +603,7 @@ Namespace MVVM.ViewModel
             Get
                 Dim isEnabled As Boolean = IsFieldLookupEnabled(Settings?.TaskField10_FieldId)
 
-                If Not isEnabled AndAlso Settings IsNot Nothing Then
+                If Not isEnabled AndAlso Settings IsNot Nothing AndAlso Settings.TaskField10_UseLookup Then
                     Settings.TaskField10_UseLookup = False
                 End If
 

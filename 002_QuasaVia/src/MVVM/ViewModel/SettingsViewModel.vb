@@ -342,6 +342,7 @@ Public Class SettingsViewModel
             Return _useCustomLocation
         End Get
         Set(ByVal Value As Boolean)
+            If Value <> _useCustomLocation Then HasChanged = True
             _useCustomLocation = Value
             OnPropertyChanged("UseCustomLocation")
         End Set
@@ -373,6 +374,8 @@ Public Class SettingsViewModel
         GetComboBoxListsFromProject()
         SetComboBoxItemsSource()
         LoadSettingsProfileToWindow()
+        ' Loading the stored custom-location option is no change.
+        HasChanged = False
 
         ' Attached last, so nothing done during loading can reach the prompt.
         AddHandler ViewWindow.Closing, AddressOf PromptForSaveChanges
