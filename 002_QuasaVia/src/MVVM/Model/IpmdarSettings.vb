@@ -8,7 +8,8 @@ Namespace MVVM.Model
     ''' The IPMDAR export profile. Each public setting is stored in the schedule as a custom
     ''' document property named "IPMUDAR-" plus the property name, e.g. "IPMUDAR-ContractName".
     ''' Legacy profiles live in the registry under IPMDAR_Settings, section "Profile: " plus the
-    ''' profile name, one value per property name.
+    ''' profile name, one value per property name. Every property the settings window binds raises
+    ''' PropertyChanged when set, so the window can tell that the profile was edited.
     ''' </summary>
     Public Class IpmdarSettings
         Inherits Core.ObservableObject
@@ -40,27 +41,216 @@ Namespace MVVM.Model
                 OnPropertyChanged()
             End Set
         End Property
+        Private _securityMarking As String
         Public Property SecurityMarking As String
+            Get
+                Return _securityMarking
+            End Get
+            Set(value As String)
+                _securityMarking = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _distributionStatement As String
         Public Property DistributionStatement As String
+            Get
+                Return _distributionStatement
+            End Get
+            Set(value As String)
+                _distributionStatement = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _contractorName As String
         Public Property ContractorName As String
+            Get
+                Return _contractorName
+            End Get
+            Set(value As String)
+                _contractorName = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _contractorIdType As String
         Public Property ContractorIdType As String
+            Get
+                Return _contractorIdType
+            End Get
+            Set(value As String)
+                _contractorIdType = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _contractorIdCode As String
         Public Property ContractorIdCode As String
+            Get
+                Return _contractorIdCode
+            End Get
+            Set(value As String)
+                _contractorIdCode = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _contractorStreet As String
         Public Property ContractorStreet As String
+            Get
+                Return _contractorStreet
+            End Get
+            Set(value As String)
+                _contractorStreet = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _contractorCity As String
         Public Property ContractorCity As String
+            Get
+                Return _contractorCity
+            End Get
+            Set(value As String)
+                _contractorCity = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _contractorState As String
         Public Property ContractorState As String
+            Get
+                Return _contractorState
+            End Get
+            Set(value As String)
+                _contractorState = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _contractorCountry As String
         Public Property ContractorCountry As String
+            Get
+                Return _contractorCountry
+            End Get
+            Set(value As String)
+                _contractorCountry = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _contractorZip As String
         Public Property ContractorZip As String
+            Get
+                Return _contractorZip
+            End Get
+            Set(value As String)
+                _contractorZip = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _pocName As String
         Public Property PocName As String
+            Get
+                Return _pocName
+            End Get
+            Set(value As String)
+                _pocName = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _pocTitle As String
         Public Property PocTitle As String
+            Get
+                Return _pocTitle
+            End Get
+            Set(value As String)
+                _pocTitle = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _pocPhone As String
         Public Property PocPhone As String
+            Get
+                Return _pocPhone
+            End Get
+            Set(value As String)
+                _pocPhone = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _pocEmail As String
         Public Property PocEmail As String
+            Get
+                Return _pocEmail
+            End Get
+            Set(value As String)
+                _pocEmail = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _contractName As String
         Public Property ContractName As String
+            Get
+                Return _contractName
+            End Get
+            Set(value As String)
+                _contractName = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _contractNumber As String
         Public Property ContractNumber As String
+            Get
+                Return _contractNumber
+            End Get
+            Set(value As String)
+                _contractNumber = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _contractType As String
         Public Property ContractType As String
+            Get
+                Return _contractType
+            End Get
+            Set(value As String)
+                _contractType = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _taskEffortName As String
         Public Property TaskEffortName As String
+            Get
+                Return _taskEffortName
+            End Get
+            Set(value As String)
+                _taskEffortName = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _programName As String
         Public Property ProgramName As String
+            Get
+                Return _programName
+            End Get
+            Set(value As String)
+                _programName = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _programPhase As String
         Public Property ProgramPhase As String
+            Get
+                Return _programPhase
+            End Get
+            Set(value As String)
+                _programPhase = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _evmsDate As String
         Public Property EvmsDate As String
+            Get
+                Return _evmsDate
+            End Get
+            Set(value As String)
+                _evmsDate = value
+                OnPropertyChanged()
+            End Set
+        End Property
 #End Region
 
 #Region "Mapped task fields"
@@ -324,8 +514,26 @@ Namespace MVVM.Model
                 OnPropertyChanged()
             End Set
         End Property
+        Private _taskField1_Name As String
         Public Property TaskField1_Name As String
+            Get
+                Return _taskField1_Name
+            End Get
+            Set(value As String)
+                _taskField1_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _taskField1_Comments As String
         Public Property TaskField1_Comments As String
+            Get
+                Return _taskField1_Comments
+            End Get
+            Set(value As String)
+                _taskField1_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
         Private _taskField1UseLookup As Boolean
         Public Property TaskField1_UseLookup As Boolean
             Get
@@ -348,8 +556,26 @@ Namespace MVVM.Model
                 OnPropertyChanged()
             End Set
         End Property
+        Private _taskField2_Name As String
         Public Property TaskField2_Name As String
+            Get
+                Return _taskField2_Name
+            End Get
+            Set(value As String)
+                _taskField2_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _taskField2_Comments As String
         Public Property TaskField2_Comments As String
+            Get
+                Return _taskField2_Comments
+            End Get
+            Set(value As String)
+                _taskField2_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
         Private _taskField2UseLookup As Boolean
         Public Property TaskField2_UseLookup As Boolean
             Get
@@ -372,8 +598,26 @@ Namespace MVVM.Model
                 OnPropertyChanged()
             End Set
         End Property
+        Private _taskField3_Name As String
         Public Property TaskField3_Name As String
+            Get
+                Return _taskField3_Name
+            End Get
+            Set(value As String)
+                _taskField3_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _taskField3_Comments As String
         Public Property TaskField3_Comments As String
+            Get
+                Return _taskField3_Comments
+            End Get
+            Set(value As String)
+                _taskField3_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
         Private _taskField3UseLookup As Boolean
         Public Property TaskField3_UseLookup As Boolean
             Get
@@ -396,8 +640,26 @@ Namespace MVVM.Model
                 OnPropertyChanged()
             End Set
         End Property
+        Private _taskField4_Name As String
         Public Property TaskField4_Name As String
+            Get
+                Return _taskField4_Name
+            End Get
+            Set(value As String)
+                _taskField4_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _taskField4_Comments As String
         Public Property TaskField4_Comments As String
+            Get
+                Return _taskField4_Comments
+            End Get
+            Set(value As String)
+                _taskField4_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
         Private _taskField4UseLookup As Boolean
         Public Property TaskField4_UseLookup As Boolean
             Get
@@ -420,8 +682,26 @@ Namespace MVVM.Model
                 OnPropertyChanged()
             End Set
         End Property
+        Private _taskField5_Name As String
         Public Property TaskField5_Name As String
+            Get
+                Return _taskField5_Name
+            End Get
+            Set(value As String)
+                _taskField5_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _taskField5_Comments As String
         Public Property TaskField5_Comments As String
+            Get
+                Return _taskField5_Comments
+            End Get
+            Set(value As String)
+                _taskField5_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
         Private _taskField5UseLookup As Boolean
         Public Property TaskField5_UseLookup As Boolean
             Get
@@ -444,8 +724,26 @@ Namespace MVVM.Model
                 OnPropertyChanged()
             End Set
         End Property
+        Private _taskField6_Name As String
         Public Property TaskField6_Name As String
+            Get
+                Return _taskField6_Name
+            End Get
+            Set(value As String)
+                _taskField6_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _taskField6_Comments As String
         Public Property TaskField6_Comments As String
+            Get
+                Return _taskField6_Comments
+            End Get
+            Set(value As String)
+                _taskField6_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
         Private _taskField6UseLookup As Boolean
         Public Property TaskField6_UseLookup As Boolean
             Get
@@ -468,8 +766,26 @@ Namespace MVVM.Model
                 OnPropertyChanged()
             End Set
         End Property
+        Private _taskField7_Name As String
         Public Property TaskField7_Name As String
+            Get
+                Return _taskField7_Name
+            End Get
+            Set(value As String)
+                _taskField7_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _taskField7_Comments As String
         Public Property TaskField7_Comments As String
+            Get
+                Return _taskField7_Comments
+            End Get
+            Set(value As String)
+                _taskField7_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
         Private _taskField7UseLookup As Boolean
         Public Property TaskField7_UseLookup As Boolean
             Get
@@ -492,8 +808,26 @@ Namespace MVVM.Model
                 OnPropertyChanged()
             End Set
         End Property
+        Private _taskField8_Name As String
         Public Property TaskField8_Name As String
+            Get
+                Return _taskField8_Name
+            End Get
+            Set(value As String)
+                _taskField8_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _taskField8_Comments As String
         Public Property TaskField8_Comments As String
+            Get
+                Return _taskField8_Comments
+            End Get
+            Set(value As String)
+                _taskField8_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
         Private _taskField8UseLookup As Boolean
         Public Property TaskField8_UseLookup As Boolean
             Get
@@ -516,8 +850,26 @@ Namespace MVVM.Model
                 OnPropertyChanged()
             End Set
         End Property
+        Private _taskField9_Name As String
         Public Property TaskField9_Name As String
+            Get
+                Return _taskField9_Name
+            End Get
+            Set(value As String)
+                _taskField9_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _taskField9_Comments As String
         Public Property TaskField9_Comments As String
+            Get
+                Return _taskField9_Comments
+            End Get
+            Set(value As String)
+                _taskField9_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
         Private _taskField9UseLookup As Boolean
         Public Property TaskField9_UseLookup As Boolean
             Get
@@ -540,8 +892,26 @@ Namespace MVVM.Model
                 OnPropertyChanged()
             End Set
         End Property
+        Private _taskField10_Name As String
         Public Property TaskField10_Name As String
+            Get
+                Return _taskField10_Name
+            End Get
+            Set(value As String)
+                _taskField10_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _taskField10_Comments As String
         Public Property TaskField10_Comments As String
+            Get
+                Return _taskField10_Comments
+            End Get
+            Set(value As String)
+                _taskField10_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
         Private _taskField10UseLookup As Boolean
         Public Property TaskField10_UseLookup As Boolean
             Get
@@ -555,36 +925,306 @@ Namespace MVVM.Model
 #End Region
 
 #Region "Project custom fields"
+        Private _projField1_Name As String
         Public Property ProjField1_Name As String
+            Get
+                Return _projField1_Name
+            End Get
+            Set(value As String)
+                _projField1_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField1_Value As String
         Public Property ProjField1_Value As String
+            Get
+                Return _projField1_Value
+            End Get
+            Set(value As String)
+                _projField1_Value = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField1_Comments As String
         Public Property ProjField1_Comments As String
+            Get
+                Return _projField1_Comments
+            End Get
+            Set(value As String)
+                _projField1_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField2_Name As String
         Public Property ProjField2_Name As String
+            Get
+                Return _projField2_Name
+            End Get
+            Set(value As String)
+                _projField2_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField2_Value As String
         Public Property ProjField2_Value As String
+            Get
+                Return _projField2_Value
+            End Get
+            Set(value As String)
+                _projField2_Value = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField2_Comments As String
         Public Property ProjField2_Comments As String
+            Get
+                Return _projField2_Comments
+            End Get
+            Set(value As String)
+                _projField2_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField3_Name As String
         Public Property ProjField3_Name As String
+            Get
+                Return _projField3_Name
+            End Get
+            Set(value As String)
+                _projField3_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField3_Value As String
         Public Property ProjField3_Value As String
+            Get
+                Return _projField3_Value
+            End Get
+            Set(value As String)
+                _projField3_Value = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField3_Comments As String
         Public Property ProjField3_Comments As String
+            Get
+                Return _projField3_Comments
+            End Get
+            Set(value As String)
+                _projField3_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField4_Name As String
         Public Property ProjField4_Name As String
+            Get
+                Return _projField4_Name
+            End Get
+            Set(value As String)
+                _projField4_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField4_Value As String
         Public Property ProjField4_Value As String
+            Get
+                Return _projField4_Value
+            End Get
+            Set(value As String)
+                _projField4_Value = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField4_Comments As String
         Public Property ProjField4_Comments As String
+            Get
+                Return _projField4_Comments
+            End Get
+            Set(value As String)
+                _projField4_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField5_Name As String
         Public Property ProjField5_Name As String
+            Get
+                Return _projField5_Name
+            End Get
+            Set(value As String)
+                _projField5_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField5_Value As String
         Public Property ProjField5_Value As String
+            Get
+                Return _projField5_Value
+            End Get
+            Set(value As String)
+                _projField5_Value = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField5_Comments As String
         Public Property ProjField5_Comments As String
+            Get
+                Return _projField5_Comments
+            End Get
+            Set(value As String)
+                _projField5_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField6_Name As String
         Public Property ProjField6_Name As String
+            Get
+                Return _projField6_Name
+            End Get
+            Set(value As String)
+                _projField6_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField6_Value As String
         Public Property ProjField6_Value As String
+            Get
+                Return _projField6_Value
+            End Get
+            Set(value As String)
+                _projField6_Value = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField6_Comments As String
         Public Property ProjField6_Comments As String
+            Get
+                Return _projField6_Comments
+            End Get
+            Set(value As String)
+                _projField6_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField7_Name As String
         Public Property ProjField7_Name As String
+            Get
+                Return _projField7_Name
+            End Get
+            Set(value As String)
+                _projField7_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField7_Value As String
         Public Property ProjField7_Value As String
+            Get
+                Return _projField7_Value
+            End Get
+            Set(value As String)
+                _projField7_Value = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField7_Comments As String
         Public Property ProjField7_Comments As String
+            Get
+                Return _projField7_Comments
+            End Get
+            Set(value As String)
+                _projField7_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField8_Name As String
         Public Property ProjField8_Name As String
+            Get
+                Return _projField8_Name
+            End Get
+            Set(value As String)
+                _projField8_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField8_Value As String
         Public Property ProjField8_Value As String
+            Get
+                Return _projField8_Value
+            End Get
+            Set(value As String)
+                _projField8_Value = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField8_Comments As String
         Public Property ProjField8_Comments As String
+            Get
+                Return _projField8_Comments
+            End Get
+            Set(value As String)
+                _projField8_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField9_Name As String
         Public Property ProjField9_Name As String
+            Get
+                Return _projField9_Name
+            End Get
+            Set(value As String)
+                _projField9_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField9_Value As String
         Public Property ProjField9_Value As String
+            Get
+                Return _projField9_Value
+            End Get
+            Set(value As String)
+                _projField9_Value = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField9_Comments As String
         Public Property ProjField9_Comments As String
+            Get
+                Return _projField9_Comments
+            End Get
+            Set(value As String)
+                _projField9_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField10_Name As String
         Public Property ProjField10_Name As String
+            Get
+                Return _projField10_Name
+            End Get
+            Set(value As String)
+                _projField10_Name = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField10_Value As String
         Public Property ProjField10_Value As String
+            Get
+                Return _projField10_Value
+            End Get
+            Set(value As String)
+                _projField10_Value = value
+                OnPropertyChanged()
+            End Set
+        End Property
+        Private _projField10_Comments As String
         Public Property ProjField10_Comments As String
+            Get
+                Return _projField10_Comments
+            End Get
+            Set(value As String)
+                _projField10_Comments = value
+                OnPropertyChanged()
+            End Set
+        End Property
 #End Region
 
         ''' <summary>
