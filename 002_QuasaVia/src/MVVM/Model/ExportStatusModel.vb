@@ -419,9 +419,8 @@ Namespace MVVM.Model
                                 issues.Add(New StatusLogicIssue(t.ID, t.UID, "Milestone not summarized by a task with EVT of MW or MWPC."))
                             End If
                         End If
-                        If t.Summary = False AndAlso IsDate(statusDate) Then
-                            ' Only non-summary tasks are checked against the status date, and only
-                            ' when the project has one (an unset one reads "NA"). A
+                        If t.Summary = False Then
+                            ' Only non-summary tasks are checked against the status date. A
                             ' missing actual for a past forecast date ends this task's checks. An
                             ' Actual Finish is compared only when the Actual Start is not beyond
                             ' the status date.

@@ -37,7 +37,7 @@ Public Class AboutView
     End Sub
 
     Private Sub AboutView_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        txtVersion.Text = $"{My.Application.Info.Version.Major}.{My.Application.Info.Version.Minor}.{My.Application.Info.Version.Build}"
+        txtVersion.Text = $"{My.Application.Info.Version.Major}.{My.Application.Info.Version.Minor}.{My.Application.Info.Version.Revision}"
 
         ' An empty UpdatePage and the "Not Connected" marker both count as up to date; any other
         ' value counts as an update.
@@ -57,8 +57,6 @@ Public Class AboutView
             Core.DocumentationManager.Instance.LaunchHelp()
 
         Catch ex As Exception
-
-            Core.Message.ShowMessage(New Core.ShowMessageBoxArgs("Failed to launch help. The documentation or a default web browser may be missing on your device.", AddinModule.CurrentInstance.AddinName, Forms.MessageBoxButtons.OK, Forms.MessageBoxIcon.Warning), Nothing)
 
         Finally
 
