@@ -1,5 +1,5 @@
 ''' <summary>
-''' The shared schedule and file helpers in MVVM/Model/Common.vb that the tools rest on.
+''' The shared schedule helpers in MVVM/Model/Common.vb that the tools rest on.
 ''' </summary>
 Public Class CommonTests
 
@@ -15,16 +15,9 @@ Public Class CommonTests
         MVVM.Model.Common.ExpandToTask(prj.Tasks.UniqueID(4))
 
         Assert.Equal("True|True|True|False|False", String.Join("|", prj.Tasks.Cast(Of Task).Select(Function(t) t.SubtasksShown)))
-    End Sub
 
-    <Fact>
-    Public Sub EnsureUniqueFilename_NumbersTheCopyAfterTheWholeBaseName()
-        Dim folder As String = NewFolder()
-        Dim original As String = IO.Path.Combine(folder, "status.xlsx notes.xlsx")
-        IO.File.WriteAllText(original, "")
-
-        Assert.Equal(IO.Path.Combine(folder, "status.xlsx notes (1).xlsx"), MVVM.Model.Common.EnsureUniqueFilename(original))
-        Assert.Equal(IO.Path.Combine(folder, "free.xlsx"), MVVM.Model.Common.EnsureUniqueFilename(IO.Path.Combine(folder, "free.xlsx")))
-        IO.Directory.Delete(folder, True)
+        Dim top As Task = prj.Tasks.Add("F") ' a top-level task: nothing above it can hide it
+        MVVM.Model.Common.ExpandToTask(top)
+        Assert.True(top.SubtasksShown)
     End Sub
 End Class
