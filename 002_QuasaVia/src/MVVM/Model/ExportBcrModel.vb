@@ -4,7 +4,7 @@ Imports Microsoft.Office.Core
 Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Interop.MSProject
 Imports QuasaVia.Core
-Imports QuasaVia.MVVM.DataModel
+Imports QuasaVia.MVVM.Model
 Imports QuasaVia.MVVM.View
 Imports QuasaVia.MVVM.ViewModel
 Imports System.Threading

@@ -2,7 +2,6 @@ Imports Microsoft.Office.Core
 Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Interop.MSProject
 Imports Microsoft.Win32
-Imports OPDECAct
 Imports QuasaVia.Core
 Imports QuasaVia.MVVM.Model
 Imports QuasaVia.MVVM.View
