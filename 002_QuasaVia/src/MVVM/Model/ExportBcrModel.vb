@@ -139,7 +139,7 @@ Public Class ExportBcrModel
 
             If Not String.IsNullOrEmpty(task.EVT) Then
                 ' The EVT must be a whole entry of this pipe-separated list.
-                If Not "PP|0/100|10/90|25/75|40/60|50/50|60/40|75/25|90/10|PC|LOE|MW|BE|AE|MWPC".Split("|"c).Contains(task.EVT) Then
+                If Not ALLOWED_EVTs.Split("|"c).Contains(task.EVT) Then
                     AddIssue(taskIssues, task, "Activity with an unknown, invalid EVT.")
                     Continue For
                 ElseIf task.IsMilestone Then
@@ -510,7 +510,7 @@ Public Class ExportBcrModel
                 Dim savedFolder As String
                 ' The last chosen folder is read from and written to the VB per-user registry
                 ' settings. It is saved only after the user picks a folder.
-                savedFolder = GetSetting("SharedFlds_BRIDEVIKUtils", "BRIDEVIK Utilities User Settings", "ExportBcrSaveLocation", "")
+                savedFolder = GetSetting(LEGACY_REGISTRY, REGISTRY_PROFILE, "ExportBcrSaveLocation", "")
                 sNewLoc = QuasaVia.Core.Message.GetUserFolder(
                     "Choose the folder to save your BCR export to.",
                     savedFolder)
@@ -523,7 +523,7 @@ Public Class ExportBcrModel
                     Exit Sub
                 End If
 
-                SaveSetting("SharedFlds_BRIDEVIKUtils", "BRIDEVIK Utilities User Settings", "ExportBcrSaveLocation", sNewLoc)
+                SaveSetting(LEGACY_REGISTRY, REGISTRY_PROFILE, "ExportBcrSaveLocation", sNewLoc)
             Else
                 ''Default Save File Location of the Project File Location
                 sNewLoc = ProjectApp.ActiveProject.Path

@@ -68,9 +68,9 @@ Namespace MVVM.Model
                 If _settingsProfile.UseCustomLocations = True Then
                     ' The last chosen folder is kept in the user's VB settings and defaults to the
                     ' project's folder. An empty choice ends the export without a message.
-                    saveLocation = Message.GetUserFolder("Choose the folder to export the Status to.", GetSetting("SharedFlds_BRIDEVIKUtils", "BRIDEVIK Utilities User Settings", "ExportStatusSaveLoc", Me.ProjectApp.ActiveProject.Path))
+                    saveLocation = Message.GetUserFolder("Choose the folder to export the Status to.", GetSetting(LEGACY_REGISTRY, REGISTRY_PROFILE, "ExportStatusSaveLoc", Me.ProjectApp.ActiveProject.Path))
                     If saveLocation = "" Then Exit Sub
-                    SaveSetting("SharedFlds_BRIDEVIKUtils", "BRIDEVIK Utilities User Settings", "ExportStatusSaveLoc", saveLocation)
+                    SaveSetting(LEGACY_REGISTRY, REGISTRY_PROFILE, "ExportStatusSaveLoc", saveLocation)
                 Else
                     saveLocation = Me.ProjectApp.ActiveProject.Path
                     If Common.IsInvalidFullFileName(saveLocation) = True Then
@@ -354,7 +354,7 @@ Namespace MVVM.Model
                     ' An empty EVT passes this check, so milestone rows without an EVT still get
                     ' the date, weight and parent checks below. Any other EVT must be a whole
                     ' entry of the list.
-                    If t.EVT <> "" AndAlso Not "PP|0/100|10/90|25/75|40/60|50/50|60/40|75/25|90/10|PC|LOE|MW|BE|AE|MWPC".Split("|"c).Contains(t.EVT) Then
+                    If t.EVT <> "" AndAlso Not ALLOWED_EVTs.Split("|"c).Contains(t.EVT) Then
                         issues.Add(New StatusLogicIssue(t.ID, t.UID, "The assigned earned value technique of '" & t.EVT & "' is invalid"))
                     Else
                         forecastComplete = If(t.ActualFinish.HasValue, Format(t.ActualFinish, DATE_FORMAT), String.Empty)

@@ -112,7 +112,7 @@ Namespace MVVM.Model
                         Try
                             ' Any exception from the lookup is swallowed, leaving objRecord
                             ' Nothing so the whole row is marked instead of aborting the import.
-                            objRecord = Me.ThisProject.Tasks.UniqueID(objApp.Cells(lRowIndex, 1).Value)
+                            objRecord = Me.ThisProject.Tasks.UniqueID(objApp.Cells(lRowIndex, COL_UID).Value)
                         Catch
                         End Try
 

@@ -460,7 +460,7 @@ Public Class ImportStatusModel
                             ' A link is out of sequence when the successor has progressed past the
                             ' linked event while the predecessor has not. Here the successor has
                             ' finished but the predecessor has not.
-                            Case 0 ' FF
+                            Case PjTaskLinkType.pjFinishToFinish
                                 If oDep.From.ID <> oTask.ID Then
                                     If Not IsDate(oDep.From.ActualFinish) And IsDate(oTask.ActualFinish) Then
                                         ' Multiple offending predecessor IDs are accumulated as a
@@ -472,7 +472,7 @@ Public Class ImportStatusModel
                                         End If
                                     End If
                                 End If
-                            Case 1 ' FS
+                            Case PjTaskLinkType.pjFinishToStart
                                 If oDep.From.ID <> oTask.ID Then
                                     If Not IsDate(oDep.From.ActualFinish) And IsDate(oTask.ActualStart) Then
                                         If CStr(.Cells(i, iOosResCol).value) <> "" Then
@@ -482,7 +482,7 @@ Public Class ImportStatusModel
                                         End If
                                     End If
                                 End If
-                            Case 2 ' SF
+                            Case PjTaskLinkType.pjStartToFinish
                                 If oDep.From.ID <> oTask.ID Then
                                     If Not IsDate(oDep.From.ActualStart) And IsDate(oTask.ActualFinish) Then
                                         If CStr(.Cells(i, iOosResCol).value) <> "" Then
@@ -492,7 +492,7 @@ Public Class ImportStatusModel
                                         End If
                                     End If
                                 End If
-                            Case 3 ' SS
+                            Case PjTaskLinkType.pjStartToStart
                                 If oDep.From.ID <> oTask.ID Then
                                     If Not IsDate(oDep.From.ActualStart) And IsDate(oTask.ActualStart) Then
                                         If CStr(.Cells(i, iOosResCol).value) <> "" Then

@@ -7,7 +7,7 @@ Namespace MVVM.Model
     ''' </summary>
     Public Class IpmdarDatasetMetadata
 #Region "PrivateAssets"
-        Const myFileName As String = "DatasetMetadata.json"
+        Const myFileName As String = JSONFileNames.DATASETMETADATA
         Private ErrorList As List(Of IpmdarError)
 #End Region
         Public Property SecurityMarking As String

@@ -173,7 +173,7 @@ Public Class IpmdarModel
 
             'These objects will be exported
             Dim objects() As Object = {tDatasetMetadata, tTargetSoftware}
-            Dim names() As String = {"DatasetMetadata.json", "SourceSoftwareMetadata.json"}
+            Dim names() As String = {JSONFileNames.DATASETMETADATA, JSONFileNames.SOURCESOFTWAREMETADATA}
 
             Me.AddToMasterExport(objects, names)
 
@@ -196,7 +196,7 @@ Public Class IpmdarModel
 
             'These objects will be exported
             Dim objects() As Object = {tProjectScheduleData, listProjCustomFieldDef, listProjCustomFieldVal}
-            Dim names() As String = {"ProjectScheduleData.json", "ProjectCustomFieldDefinitions.json", "ProjectCustomFieldValues.json"}
+            Dim names() As String = {JSONFileNames.PROJECTSCHEDULEDATA, JSONFileNames.PROJECTCUSTOMFIELDDEFINITIONS, JSONFileNames.PROJECTCUSTOMFIELDVALUES}
 
             Me.AddToMasterExport(objects, names)
 
@@ -250,7 +250,7 @@ Public Class IpmdarModel
 
             'These objects will be exported
             Dim objects() As Object = {listCalendars, listCalendarShifts, listCalendarExceptions}
-            Dim names() As String = {"Calendars.json", "CalendarWorkshifts.json", "CalendarExceptions.json"}
+            Dim names() As String = {JSONFileNames.CALENDARS, JSONFileNames.CALENDARWORKSHIFTS, JSONFileNames.CALENDAREXCEPTIONS}
 
             Me.AddToMasterExport(objects, names)
 
@@ -391,9 +391,9 @@ Public Class IpmdarModel
             Dim objects() As Object = {listTasks, listTaskScheduleData, listTaskRelationships,
                                        listTaskOutlineStructure, listTaskConstraints, listTaskCustomFieldDef,
                                        listTaskCustomFieldValues}
-            Dim names() As String = {"Tasks.json", "TaskScheduleData.json", "TaskRelationships.json",
-                                     "TaskOutlineStructure.json", "TaskConstraints.json", "TaskCustomFieldDefinitions.json",
-                                     "TaskCustomFieldValues.json"}
+            Dim names() As String = {JSONFileNames.TASKS, JSONFileNames.TASKSCHEDULEDATA, JSONFileNames.TASKRELATIONSHIPS,
+                                     JSONFileNames.TASKOUTLINESTRUCTURE, JSONFileNames.TASKCONSTRAINTS, JSONFileNames.TASKCUSTOMFIELDDEFINITIONS,
+                                     JSONFileNames.TASKCUSTOMFIELDVALUES}
             Me.AddToMasterExport(objects, names)
 
         Catch ex As Exception
@@ -421,7 +421,7 @@ Public Class IpmdarModel
                     Dim sFieldComment As String = CStr(commentProp?.GetValue(settings))
 
                     ' If it's null, then the row has nothing in it.
-                    If Not String.IsNullOrEmpty(sFieldName) AndAlso sFieldName <> "Project Field Name" Then
+                    If Not String.IsNullOrEmpty(sFieldName) AndAlso sFieldName <> STARTTEXT_PROJ_NAME Then
 
                         ' Set up the Definitions fields and strings we need.
                         Dim tThisCustFieldDef As New IpmdarProjectCustomFieldDefinitions
@@ -432,7 +432,7 @@ Public Class IpmdarModel
                         tThisCustFieldDef.Comments = sFieldComment
 
                         ' The values class cannot take a null value. We'll use a control to prevent it from being filled.
-                        If Not String.IsNullOrEmpty(sFieldValue) AndAlso sFieldValue <> "Project Field Value" Then
+                        If Not String.IsNullOrEmpty(sFieldValue) AndAlso sFieldValue <> STARTTEXT_PROJ_VALUE Then
 
                             Dim tThisCustFieldValue As New IpmdarProjectCustomFieldValues
                             tThisCustFieldValue.CustomFieldID = $"FIELD_{index:D2}"
@@ -537,7 +537,7 @@ Public Class IpmdarModel
                 Next
 
                 If Not validate Then
-                    Dim myError As New IpmdarError("ERROR", $"Each Calendar must have at least one associated work shift - See calendar '{listCals(i).Name}'", "Calendars.json")
+                    Dim myError As New IpmdarError("ERROR", $"Each Calendar must have at least one associated work shift - See calendar '{listCals(i).Name}'", JSONFileNames.CALENDARS)
                     _masterErrorList.Add(myError)
                 End If
             Next
@@ -568,7 +568,7 @@ Public Class IpmdarModel
                     Dim bUsesLookup As Boolean = CBool(lookupProp?.GetValue(settings))
 
                     ' If it's null, then the row has nothing in it.
-                    If Not String.IsNullOrEmpty(sFieldEntry) AndAlso sFieldEntry <> "(Not Applicable)" Then
+                    If Not String.IsNullOrEmpty(sFieldEntry) AndAlso sFieldEntry <> CBNAVAL Then
 
                         ' Set up the Definitions fields and strings we need.
                         Dim tThisCustFieldDef As New IpmdarTaskCustomFieldDefinitions
@@ -676,8 +676,8 @@ Public Class IpmdarModel
                         textWriter.Close()
                     End If
                 Else ' create file type
-                    jsonNames = {sFilePath, "FileType.txt"}
-                    jsonData = "IPMDAR_SCHEDULE_PERFORMANCE_DATASET/1.0"
+                    jsonNames = {sFilePath, JSONFileNames.FILETYPE_NAME}
+                    jsonData = JSONFileNames.FILETYPE_TEXT
 
                     ReDim Preserve fFiles(i)
                     fFiles(i) = Path.Combine(jsonNames)

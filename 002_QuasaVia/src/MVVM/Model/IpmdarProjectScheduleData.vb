@@ -29,9 +29,9 @@ Public Class IpmdarProjectScheduleData
         Me.ActualFinishDate = IpmdarConstants.FormatDate(sActualFinish)
         ' Only DAYS or HOURS is ever set; False means hours.
         If bDurationInDays = True Then
-            Me.DurationUnitsID = "DAYS"
+            Me.DurationUnitsID = DurationUnits.DAYS
         Else
-            Me.DurationUnitsID = "HOURS"
+            Me.DurationUnitsID = DurationUnits.HOURS
         End If
         ' Runs last so the trim covers every property set above.
         IpmdarConstants.TrimAllProperties(Me)

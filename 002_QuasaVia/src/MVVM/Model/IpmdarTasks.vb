@@ -3,7 +3,7 @@ Imports Newtonsoft.Json
 Namespace MVVM.Model
 Public Class IpmdarTasks
     Private Const AllowedEVTS = "PP|0/100|10/90|25/75|40/60|50/50|60/40|75/25|90/10|PC|LOE|MW|BE|AE|MWPC"
-    Private Const myFileName As String = "Tasks.json"
+    Private Const myFileName As String = JSONFileNames.TASKS
     ''' <summary>
     ''' Kept out of the serialized task record; errors are reported separately, tagged with
     ''' myFileName.
@@ -43,13 +43,13 @@ Public Class IpmdarTasks
             ' reported as invalid.
             If TaskSubtypeID IsNot Nothing Then
                 'Must be one of the allowed values
-                If Not (TaskSubtypeID = "CONTRACTUAL_MILESTONE" Or TaskSubtypeID = "RISK_MITIGATION_TASK" Or TaskSubtypeID = "SCHEDULE_MARGIN" Or TaskSubtypeID = "SCHEDULE_VISIBILITY_TASK") Then
+                If Not (TaskSubtypeID = TaskSubtype.CONTRACTUAL_MILESTONE Or TaskSubtypeID = TaskSubtype.RISK_MITIGATION_TASK Or TaskSubtypeID = TaskSubtype.SCHEDULE_MARGIN Or TaskSubtypeID = TaskSubtype.SCHEDULE_VISIBILITY_TASK) Then
                     thisError = New IpmdarError("ERROR", "[UID " & msTask.UniqueID & "] Invalid Task Subtype - Value must match predetermined list.", myFileName)
                     ErrorList.Add(thisError)
                 End If
             End If
 
-            If TaskTypeID = "ACTIVITY" Then
+            If TaskTypeID = TaskType.ACTIVITY Then
                 'Must be populated
                 If TaskPlanningLevelID Is Nothing OrElse TaskPlanningLevelID = "" Then
                     thisError = New IpmdarError("ERROR", String.Format("[UID {0}] Invalid Task Planning Level - Tasks with type '{1}' must have a Planning Level value.", msTask.UniqueID, "ACTIVITY"), myFileName)
@@ -61,17 +61,17 @@ Public Class IpmdarTasks
             ' and the not-in-list error here.
             If TaskPlanningLevelID IsNot Nothing Then
                 'Must be one of the allowed values
-                If Not (TaskPlanningLevelID = "ACTIVITY" _
-                    Or TaskPlanningLevelID = "CONTROL_ACCOUNT" _
-                    Or TaskPlanningLevelID = "PLANNING_PACKAGE" _
-                    Or TaskPlanningLevelID = "WORK_PACKAGE" _
-                    Or TaskPlanningLevelID = "SUMMARY_LEVEL_PLANNING_PACKAGE") Then
+                If Not (TaskPlanningLevelID = TaskPlanningLevel.ACTIVITY _
+                    Or TaskPlanningLevelID = TaskPlanningLevel.CONTROL_ACCOUNT _
+                    Or TaskPlanningLevelID = TaskPlanningLevel.PLANNING_PACKAGE _
+                    Or TaskPlanningLevelID = TaskPlanningLevel.WORK_PACKAGE _
+                    Or TaskPlanningLevelID = TaskPlanningLevel.SUMMARY_LEVEL_PLANNING_PACKAGE) Then
                     thisError = New IpmdarError("ERROR", String.Format("[UID {0}] Invalid Task Planning Level - Value must match predetermined list.", msTask.UniqueID), myFileName)
                     ErrorList.Add(thisError)
                 End If
 
                 'If PLANNING_PACKAGE then EVT must be PercentComplete
-                If TaskPlanningLevelID = "PLANNING_PACKAGE" Then
+                If TaskPlanningLevelID = TaskPlanningLevel.PLANNING_PACKAGE Then
                     'Get Task EVT
                     If settings.EarnedValueTechnique.Length > 0 Then
                         'Simplification of the TaskData.
@@ -186,7 +186,7 @@ Public Class IpmdarTasks
             ' Passes the EVT label that EarnedValueTechniqueID came from (the last field read, so
             ' lookup-resolved when the EVT field uses a lookup), e.g. "25/75" gives
             ' OtherEarnedValueTechnique "25/75" and "BE" gives "BCWP Entry".
-            If Me.EarnedValueTechniqueID = "OTHER_DISCRETE" Or Me.EarnedValueTechniqueID = "FIXED_X_Y" Then
+            If Me.EarnedValueTechniqueID = EarnedValueTechnique.OTHER_DISCRETE Or Me.EarnedValueTechniqueID = EarnedValueTechnique.FIXED_X_Y Then
                 Me.OtherEarnedValueTechnique = GetOtherEVT(fieldLabel)
             Else
                 Me.OtherEarnedValueTechnique = Nothing
@@ -202,7 +202,7 @@ Public Class IpmdarTasks
     Private Function GetCoreField(ByVal settings As IpmdarSettings, ByVal msTask As Microsoft.Office.Interop.MSProject.Task, ByVal sFieldName As String, ByVal lFieldID As Long, ByVal useLookup As Boolean) As String
         'Simplification of the TaskData.
         'Example: "Network Schedule Performance Charting Method (NSPCM) | Percent complete)"
-        If sFieldName = "" Or sFieldName = "(Not Applicable)" Then
+        If sFieldName = "" Or sFieldName = CBNAVAL Then
             ' An unconfigured field leaves the matching property as Nothing.
             Return Nothing
         Else
@@ -227,13 +227,13 @@ Public Class IpmdarTasks
     ''' </summary>
     Public Function GetTaskType(ByVal msTask As Microsoft.Office.Interop.MSProject.Task) As String
         If msTask.Summary Then
-            Return "SUMMARY"
+            Return TaskType.SUMMARY
         ElseIf msTask.Milestone Then
-            Return "MILESTONE"
+            Return TaskType.MILESTONE
         ElseIf msTask.Predecessors = "" And msTask.LinkedFields Then
-            Return "HAMMOCK"
+            Return TaskType.HAMMOCK
         Else
-            Return "ACTIVITY"
+            Return TaskType.ACTIVITY
         End If
     End Function
 
@@ -244,19 +244,19 @@ Public Class IpmdarTasks
     Public Function GetEVTFromIPMEVT(ByVal sIPMEVT As String) As String
         Select Case sIPMEVT
             Case "BE"
-                Return "OTHER_DISCRETE"
+                Return EarnedValueTechnique.OTHER_DISCRETE
             Case "10/90", "25/75", "40/60", "50/50", "60/40", "75/25", "90/10"
-                Return "FIXED_X_Y"
+                Return EarnedValueTechnique.FIXED_X_Y
             Case "0/100"
-                Return "FIXED_0_100"
+                Return EarnedValueTechnique.FIXED_0_100
             Case "PC"
-                Return "PERCENT_COMPLETE"
+                Return EarnedValueTechnique.PERCENT_COMPLETE
             Case "LOE"
-                Return "LEVEL_OF_EFFORT"
+                Return EarnedValueTechnique.LEVEL_OF_EFFORT
             Case "MW", "MWPC"
-                Return "MILESTONE"
+                Return EarnedValueTechnique.MILESTONE
             Case "AE"
-                Return "APPORTIONED_EFFORT"
+                Return EarnedValueTechnique.APPORTIONED_EFFORT
             Case Else
                 Return Nothing
         End Select

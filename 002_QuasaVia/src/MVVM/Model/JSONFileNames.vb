@@ -6,7 +6,7 @@ Public Module JSONFileNames
     Public Const DATASETMETADATA As String = "DatasetMetadata.json"
     Public Const SOURCESOFTWAREMETADATA As String = "SourceSoftwareMetadata.json"
     Public Const PROJECTSCHEDULEDATA As String = "ProjectScheduleData.json"
-    Public Const PROJECTCUSTOMFIELDEFINITIONS As String = "ProjectCustomFieldDefinitions.json"
+    Public Const PROJECTCUSTOMFIELDDEFINITIONS As String = "ProjectCustomFieldDefinitions.json"
     Public Const PROJECTCUSTOMFIELDVALUES As String = "ProjectCustomFieldValues.json"
     Public Const CALENDARS As String = "Calendars.json"
     Public Const CALENDARWORKSHIFTS As String = "CalendarWorkshifts.json"

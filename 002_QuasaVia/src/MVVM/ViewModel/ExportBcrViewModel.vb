@@ -416,7 +416,7 @@ Namespace MVVM.ViewModel
 
                 If _model.ShowSuccess Then
                     Dim args As ShowMessageBoxArgs = New ShowMessageBoxArgs($"Export complete! Export Location: {_model.ExportLocation}",
-                                                                        "Export BCR", WF.MessageBoxButtons.OK, WF.MessageBoxIcon.Information)
+                                                                        TITLE, WF.MessageBoxButtons.OK, WF.MessageBoxIcon.Information)
                     Call Message.ShowMessage(args, Nothing)
                 End If
             End If

@@ -77,7 +77,7 @@ Namespace MVVM.ViewModel
         Private Sub LoadLegacyProfiles()
             ' Expects this key to exist, because OpenSubKey gives Nothing when it is absent.
             ' Profiles are stored as subkeys named "Profile: <name>".
-            Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey(String.Format("{0}{1}", "Software\VB and VBA Program Settings\", "IPMDAR_Settings"))
+            Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey(SETTINGS_SUBKEY & LEGACY_DARSETTINGS_SAVE)
             Profiles = New List(Of String)
 
             For Each subkey As String In key.GetSubKeyNames()

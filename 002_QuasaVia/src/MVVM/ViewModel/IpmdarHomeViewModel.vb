@@ -348,7 +348,7 @@ Namespace MVVM.ViewModel
                     ' Any custom document property whose name starts with "IPMUDAR-" counts as a
                     ' stored profile, and the first match is enough.
                     For Each prop As Office.DocumentProperty In schedule.CustomDocumentProperties
-                        If prop.Name.StartsWith("IPMUDAR-") Then
+                        If prop.Name.StartsWith(IpmdarSettings.PROPERTY_PREFIX) Then
                             projSettingsExist = True
                             Exit For
                         End If
@@ -361,7 +361,7 @@ Namespace MVVM.ViewModel
                 If projSettingsExist = False Then
                     ' This is the current-user key where the VB SaveSetting and GetSetting
                     ' functions keep their data, with IPMDAR_Settings as the application name.
-                    Dim legacySettingsKeyPath As String = String.Format("{0}{1}", "Software\VB and VBA Program Settings\", "IPMDAR_Settings")
+                    Dim legacySettingsKeyPath As String = SETTINGS_SUBKEY & LEGACY_DARSETTINGS_SAVE
                     Dim legacySettingsKey As RegistryKey = Registry.CurrentUser.OpenSubKey(legacySettingsKeyPath)
                     Dim legacyProfilesExist As Boolean = False
                     ' Without the legacy key there is nothing to convert, so no prompt is shown.

@@ -39,7 +39,7 @@ Namespace MVVM.ViewModel
 
 #Region "Private Fields"
         ' Create a private shared instance of N/A field
-        Private Shared ReadOnly NA_FIELD As New FieldItem("(Not Applicable)", 0)
+        Private Shared ReadOnly NA_FIELD As New FieldItem(CBNAVAL, 0)
 #End Region
 
 #End Region
