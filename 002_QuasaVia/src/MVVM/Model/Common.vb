@@ -51,7 +51,7 @@ Namespace MVVM.Model
         End Function
 
         Public Function SplitCamelCase(input As String) As String
-            ' Splits only a lowercase letter followed by an uppercase one, so "QuasaVia" stays
+            ' Splits only a lowercase letter followed by an uppercase one, so "BRIDEVIK" stays
             ' as it is.
             Return Regex.Replace(input, "([a-z])([A-Z])", "$1 $2")
         End Function
@@ -161,7 +161,7 @@ Namespace MVVM.Model
 
         Public Function SplitPascalCase(ByVal input As String, Optional ByVal delim As Char = " "c)
             ' Also splits after digits and before the last capital of an acronym. For example,
-            ' "QuasaVia" gives "BRIDEVIK Utilities" and "Task2Name" gives "Task2 Name".
+            ' "QuasaVia" gives "Quasa Via" and "Task2Name" gives "Task2 Name".
             Dim regExp As String = "(?<=[a-z0-9])(?=[A-Z])|(?<=[A-Z0-9])(?=[A-Z][a-z])"
             Return Text.RegularExpressions.Regex.Replace(input, regExp, delim)
         End Function

@@ -660,7 +660,6 @@ Public Class ImportStatusModel
                             sFinishTime = " " & ProjectApp.ActiveProject.DefaultFinishTime
                         End If
 
-                        ' PT07107 Added actual start and actual Finish date update
                         iNewDur = -1
                         ' Elapsed durations keep the task's own clock times and are measured in
                         ' plain minutes. Other durations are measured in working minutes on the

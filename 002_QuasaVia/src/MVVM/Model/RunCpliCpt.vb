@@ -403,15 +403,14 @@ Public Class RunCpliCpt
             ' restored once they were snapshotted. It is skipped when StoreMilestones returned
             ' Nothing or found no rows.
             If colMilestonesSnapshot IsNot Nothing AndAlso colMilestonesSnapshot.Count > 0 Then
-                'iM128726 - handle condition when Check Constraint has not yet been run, but for some reason CPT is triggered outside of the form
+                'handle condition when Check Constraint has not yet been run, but for some reason CPT is triggered outside of the form
                 'ResultRow has not yet been added to, so it's not possible to resave anything because doing so saves nothing important anyway
 
                 'step 5.b.	Retrieve values from the Master Tracking file.
                 ResetMilestones(colMilestonesSnapshot)
 
-                'iM10053
                 'The NetworkDelayAnalysis macro was effectively already clearing the filter results with the Clear method
-                'In iM3801 the filter was resaved (to add a summary task = no requirement)
+                'The filter was resaved (to add a summary task = no requirement)
                 'Therefore after this macro runs, the filter screen has this filter still active,
                 ' and running the AG modification could result in a "command is disabled" message display
                 ' because macro clearing the filter is not same as user clicking [All Tasks]

@@ -225,7 +225,7 @@ Namespace MVVM.ViewModel
                 StatusMessage = "Performing export..."
                 Dim customSaveLocation As String = ""
 
-                ' Task 52 change: Custom save location should be provided if checkbox is checked.
+                ' A custom save location must be provided when the checkbox is checked.
                 If UseCustomExportLocation Then
                     customSaveLocation = AddinModule.CurrentInstance.BrowseForFolder("Choose the folder to export the IPMDAR results to.", "")
                     ' An empty result from the folder browser stops the export, and nothing is

@@ -24,7 +24,7 @@ Namespace MVVM.ViewModel
 #Region "Private Fields"
         Private _settings As IpmdarSettings
         Private _availableFields As ObservableCollection(Of FieldItem)
-        Private _availableFieldsNoNA As ObservableCollection(Of FieldItem)  ' New collection without N/A
+        Private _availableFieldsNoNA As ObservableCollection(Of FieldItem)  ' the same fields without N/A
         Private _securityMarkingOptions As ObservableCollection(Of String)
         Private _contractorIdTypes As ObservableCollection(Of String)
         Private _isDirty As Boolean
