@@ -181,7 +181,6 @@ Public Class SettingsProfile
         Dim properties As Reflection.PropertyInfo() = tp.GetProperties(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance)
         Dim result As Boolean = True
 
-        Dim HCustomFieldIDs As New HashSet(Of Long)
         Dim ProjApp As Application = AddinModule.CurrentInstance.HostApplication
 
         For Each PropertyInfo As Reflection.PropertyInfo In properties

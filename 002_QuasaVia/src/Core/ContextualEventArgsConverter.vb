@@ -16,8 +16,7 @@ Public Class ContextualEventArgsConverter
         ' the target value unchanged.
         If TypeOf value Is EventArgs Then
 
-            Dim context = parameter
-            Return New ContextualEventArgs(DirectCast(value, EventArgs), context)
+            Return New ContextualEventArgs(DirectCast(value, EventArgs), parameter)
 
         End If
 

@@ -249,9 +249,7 @@ Public Class ExportBcrModel
             End If
         Next
 
-        listIssues = taskIssues
-
-        Return listIssues
+        Return taskIssues
     End Function
 
     Private Sub FindSummaryLogicIssues(ByRef issues As List(Of BcrLogicIssue), summaryTask As TaskData,
@@ -285,11 +283,11 @@ Public Class ExportBcrModel
                 Dim detailMaxBaseFinish As Date = Date.Today.AddDays(-10000)
                 summCA = summaryTask.ControlAccount
                 summWP = summaryTask.WorkPackage
-                summEVT = CType(summaryTask.EVT, String).Trim.ToUpper
+                summEVT = summaryTask.EVT.Trim.ToUpper
                 ' For MW and MWPC this starts false and becomes true once any detail is a
                 ' milestone. If it stays false, the summary is reported as having no milestones
                 ' and the date alignment checks are skipped.
-                Dim unweightedSumm As Boolean = CBool(Not (summEVT = "MW" Or summEVT = "MWPC"))
+                Dim unweightedSumm As Boolean = Not (summEVT = "MW" Or summEVT = "MWPC")
 
                 ' Every descendant, not only direct children, is marked as covered by this
                 ' summary. The caller uses this to suppress the per-task "no EVT" issue.
@@ -732,7 +730,7 @@ Public Class ExportBcrModel
             ' UniqueID 0. Each ancestor whose EVT field is non-empty is returned.
             Do While taskTest.UniqueID <> 0
 
-                If Not String.IsNullOrEmpty(CType(taskTest.OutlineParent.GetField(CType(evtFieldID, PjField)), String)) Then
+                If Not String.IsNullOrEmpty(taskTest.OutlineParent.GetField(CType(evtFieldID, PjField))) Then
                     taskSummaries.Add(New TaskData(taskTest.OutlineParent, tempSettings))
                 End If
 

@@ -274,8 +274,7 @@ Namespace MVVM.Model
             Dim tasksByPackage As New Dictionary(Of String, List(Of TaskData))
             Dim statusDate As Object = Me.ThisProject.StatusDate
             Dim ccCode As String
-            Dim forecastComplete As String
-            Dim forecastStart As String
+            Dim actualFinishText As String
             Dim camPCT As Single
             Dim hasCostContract As Boolean = (_settingsProfile.CostContractFieldID > 0)
             Try
@@ -357,13 +356,12 @@ Namespace MVVM.Model
                     If t.EVT <> "" AndAlso Not ALLOWED_EVTs.Split("|"c).Contains(t.EVT) Then
                         issues.Add(New StatusLogicIssue(t.ID, t.UID, "The assigned earned value technique of '" & t.EVT & "' is invalid"))
                     Else
-                        forecastComplete = If(t.ActualFinish.HasValue, Format(t.ActualFinish, DATE_FORMAT), String.Empty)
-                        forecastStart = If(t.ActualStart.HasValue, Format(t.ActualStart, DATE_FORMAT), String.Empty)
+                        actualFinishText = If(t.ActualFinish.HasValue, Format(t.ActualFinish, DATE_FORMAT), String.Empty)
                         camPCT = t.CamPercentComplete
 
                         ' This zero applies only to the checks here. The exported row still uses
                         ' the task's own CamPercentComplete.
-                        If String.IsNullOrEmpty(forecastComplete) AndAlso t.EVT = "MW" Then
+                        If String.IsNullOrEmpty(actualFinishText) AndAlso t.EVT = "MW" Then
                             If camPCT <> 0 Then camPCT = 0
                         End If
 

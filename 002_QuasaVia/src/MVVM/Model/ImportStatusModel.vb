@@ -167,7 +167,7 @@ Public Class ImportStatusModel
                 Dim messageArgs As New ShowMessageBoxArgs("The selected file is not a valid BRIDEVIK Status import file. Please select a valid file.", TITLE, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Message.ShowMessage(messageArgs, Nothing)
                 ' The copy created above remains on disk even though the file is rejected.
-                CType(objBook, Workbook).Close(False)
+                objBook.Close(False)
                 objExcel.Quit()
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(objExcel)
                 Return
@@ -180,7 +180,7 @@ Public Class ImportStatusModel
                 SetStatus("", False)
                 Dim messageArgs As New ShowMessageBoxArgs("You cannot import a Results Report. Please select an BRIDEVIK Status import file.", TITLE, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Message.ShowMessage(messageArgs, Nothing)
-                CType(objBook, Workbook).Close(False)
+                objBook.Close(False)
                 objExcel.Quit()
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(objExcel)
                 Return
@@ -193,7 +193,7 @@ Public Class ImportStatusModel
                 SetStatus("", False)
                 Dim messageArgs As New ShowMessageBoxArgs("You cannot import a Results Report. Please select an BRIDEVIK Status import file.", TITLE, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Message.ShowMessage(messageArgs, Nothing)
-                CType(objBook, Workbook).Close(False)
+                objBook.Close(False)
                 objExcel.Quit()
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(objExcel)
                 Return
@@ -284,7 +284,7 @@ Public Class ImportStatusModel
             ' visible for review.
             If bError AndAlso objExcel IsNot Nothing Then
                 objExcel.DisplayAlerts = True
-                If objExcel.ActiveWorkbook IsNot Nothing Then CType(objExcel.ActiveWorkbook, Workbook).Close(False)
+                If objExcel.ActiveWorkbook IsNot Nothing Then objExcel.ActiveWorkbook.Close(False)
                 objExcel.Quit()
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(objExcel)
             End If

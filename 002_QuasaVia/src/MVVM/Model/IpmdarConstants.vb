@@ -117,7 +117,7 @@ Namespace MVVM.Model
         Public Function ProjectFieldExists(ByVal objProject As Microsoft.Office.Interop.MSProject.Application, sFieldName As String) As Boolean
             Dim bExists As Boolean = True
             Try
-                Dim lID As Long = objProject.FieldNameToFieldConstant(sFieldName, PjFieldType.pjTask)
+                objProject.FieldNameToFieldConstant(sFieldName, PjFieldType.pjTask)
             Catch ex As Exception
                 bExists = False
             End Try
@@ -128,8 +128,7 @@ Namespace MVVM.Model
         ''' Decimal division keeps the fraction: 90 minutes gives 1.5 hours.
         ''' </summary>
         Public Function MinsToHrs(lDuration As Long) As Decimal
-            Dim dResult As Decimal = New Decimal(lDuration) / New Decimal(60)
-            Return (dResult)
+            Return New Decimal(lDuration) / New Decimal(60)
         End Function
 
         ''' <summary>

@@ -29,9 +29,7 @@ Namespace MVVM.Model
         End Sub
 
         Public Function PerformExport(settings As IpmdarSettings, reportingEndDate As Date, showDurationInDays As Boolean, useCustomExportLocation As Boolean, Optional customPath As String = "", Optional skipReportDateWarning As Boolean = False) As String
-            Dim retVal As String
-            retVal = _ipmdarModel.ExportAll(settings, reportingEndDate, showDurationInDays, useCustomExportLocation, customPath, skipReportDateWarning)
-            Return (retVal)
+            Return _ipmdarModel.ExportAll(settings, reportingEndDate, showDurationInDays, useCustomExportLocation, customPath, skipReportDateWarning)
         End Function
 
         Public ReadOnly Property ValidationErrors As List(Of IpmdarError)

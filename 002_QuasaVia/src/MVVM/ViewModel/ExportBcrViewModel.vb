@@ -210,7 +210,7 @@ Namespace MVVM.ViewModel
                 'Gather task data and update the progress
                 _allTasks = New List(Of TaskData)
                 _tasksInScope = New List(Of TaskData)
-                Dim totalTasks As Long = Long.Parse(ProjectApp.ActiveProject.Tasks.Count)
+                Dim totalTasks As Long = ProjectApp.ActiveProject.Tasks.Count
                 Dim currentTask As Long = 0
                 ' Progress and the cancel check run before the Nothing skip, so blank rows still
                 ' count toward the total from Tasks.Count.
@@ -256,7 +256,7 @@ Namespace MVVM.ViewModel
                     StatusText = ""
                     Exit Sub
                 Else
-                    ProgressValue = Convert.ToInt32(Math.Round(current))
+                    ProgressValue = Convert.ToInt32(current)
                     StatusText = $"Step {current} of {total}: {status}"
                 End If
             Else
@@ -270,7 +270,7 @@ Namespace MVVM.ViewModel
                                                   ProgressValue = 0
                                                   StatusText = ""
                                               Else
-                                                  ProgressValue = Convert.ToInt32(Math.Round(current))
+                                                  ProgressValue = Convert.ToInt32(current)
                                                   StatusText = $"Step {current} of {total}: {status}"
                                               End If
                                           End Sub))
