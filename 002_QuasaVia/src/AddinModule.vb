@@ -306,7 +306,7 @@ Public Class AddinModule
         End If
     End Sub
 
-    Private Sub rbnbtn_BRIDEVIK_MLtoPNGTest_OnClick(ByVal sender As System.Object, ByVal control As AddinExpress.MSO.IRibbonControl, ByVal pressed As Boolean) Handles rbnbtn_BRIDEVIK_MLtoPNG.OnClick
+    Private Sub rbnbtn_BRIDEVIK_MLtoPNG_OnClick(ByVal sender As System.Object, ByVal control As AddinExpress.MSO.IRibbonControl, ByVal pressed As Boolean) Handles rbnbtn_BRIDEVIK_MLtoPNG.OnClick
         If Not CurrentInstance.IsActivated Then
             Call CheckActivation()
         End If

@@ -106,7 +106,7 @@ Public Class SettingsProfile
     ''' then saves the result to the schedule.
     ''' </summary>
     Sub ConvertOldProfile(profileName As String)
-        Dim xx As String
+        Dim regValue As String
         Dim FieldName As String
         Dim FieldConstant As String
 
@@ -117,15 +117,15 @@ Public Class SettingsProfile
 
         For i As Integer = 0 To regVals.GetUpperBound(0)
 
-            xx = GetSetting(LEGACY_REGISTRY_DIR, profileName, regVals(i), "")
+            regValue = GetSetting(LEGACY_REGISTRY_DIR, profileName, regVals(i), "")
             ' "Not Applicable" becomes -1, and text from " (" on is dropped, e.g. "Number3
             ' (Weight)" gives "Number3".
-            If xx.Contains("Not Applicable") Then
+            If regValue.Contains("Not Applicable") Then
                 FieldName = "NA"
-            ElseIf xx.Contains(" (") Then
-                FieldName = xx.Substring(0, xx.IndexOf(" ("))
+            ElseIf regValue.Contains(" (") Then
+                FieldName = regValue.Substring(0, regValue.IndexOf(" ("))
             Else
-                FieldName = xx
+                FieldName = regValue
             End If
 
             If FieldName <> "NA" Then
@@ -158,9 +158,9 @@ Public Class SettingsProfile
         Next
 
         ' A missing or empty value turns custom locations off.
-        xx = GetSetting(LEGACY_REGISTRY_DIR, profileName, "chkExportCustomLoc", "")
-        If Not String.IsNullOrEmpty(xx) Then
-            UseCustomLocations = CBool(xx)
+        regValue = GetSetting(LEGACY_REGISTRY_DIR, profileName, "chkExportCustomLoc", "")
+        If Not String.IsNullOrEmpty(regValue) Then
+            UseCustomLocations = CBool(regValue)
         Else
             UseCustomLocations = False
         End If

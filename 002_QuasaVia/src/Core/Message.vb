@@ -88,12 +88,12 @@ Friend Module Message
         ' NativeWindow wraps the WPF window's handle so the Windows Forms dialog can take it as
         ' owner.
         Dim parentWindow As New System.Windows.Forms.NativeWindow()
-        Dim whFile As String = ""
+        Dim selectedFile As String = ""
 
         Try
             parentView.Dispatcher.Invoke(Sub()
                                              parentWindow.AssignHandle(New System.Windows.Interop.WindowInteropHelper(parentView).Handle)
-                                             whFile = ""
+                                             selectedFile = ""
 
                                              'Show file dialog
                                              Using dlg As New System.Windows.Forms.OpenFileDialog
@@ -112,7 +112,7 @@ Friend Module Message
 
                                                  'Get file
                                                  If dlg.ShowDialog(parentWindow) = Forms.DialogResult.OK Then
-                                                     whFile = dlg.FileName
+                                                     selectedFile = dlg.FileName
                                                  End If
                                              End Using
                                          End Sub)
@@ -123,7 +123,7 @@ Friend Module Message
             parentWindow.ReleaseHandle()
         End Try
 
-        Return whFile
+        Return selectedFile
     End Function
 
     ''' <summary>
@@ -170,7 +170,7 @@ Friend Module Message
     ''' Shown with no owner window. Starts in initialDirectory, or in the desktop folder when that
     ''' is empty or blank, and returns "" on cancel.
     ''' </summary>
-    Public Function GetUserFolder(ByVal diagogTitle As String, Optional ByVal initialDirectory As String = Nothing) As String
+    Public Function GetUserFolder(ByVal dialogTitle As String, Optional ByVal initialDirectory As String = Nothing) As String
 
         'Create
         Dim userFolder As String
@@ -183,7 +183,7 @@ Friend Module Message
             End If
             dlg.InitialDirectory = userFolder
             dlg.IsFolderPicker = True
-            dlg.Title = diagogTitle
+            dlg.Title = dialogTitle
 
             If dlg.ShowDialog = CommonFileDialogResult.Ok Then
                 Return dlg.FileName

@@ -51,11 +51,11 @@ Public Class ProjFieldData
     ''' compare equal, so list lookups and Distinct treat them as one field.
     ''' </summary>
     Public Overrides Function Equals(obj As Object) As Boolean
-        Dim compareProjFielData As ProjFieldData = TryCast(obj, ProjFieldData)
-        If compareProjFielData Is Nothing Then
+        Dim compareProjFieldData As ProjFieldData = TryCast(obj, ProjFieldData)
+        If compareProjFieldData Is Nothing Then
             Return False
         Else
-            Return Me.FieldID = compareProjFielData.FieldID
+            Return Me.FieldID = compareProjFieldData.FieldID
         End If
 
     End Function
