@@ -256,7 +256,7 @@ Public Class ExportBcrModel
                                        ByRef listMileSummChildren As List(Of TaskData))
         Dim listSummDetails As New List(Of TaskData)
         Dim listDetMilestones As New List(Of TaskData)
-        Dim summUIDTextAndMilestoneUIDs As New List(Of KeyValuePair(Of String, String))
+        Dim packageMilestoneIDs As New List(Of KeyValuePair(Of String, String))
         Dim dictPackageIDs As New Dictionary(Of String, List(Of TaskData))
         Dim outlineMilestoneSumm As String = "Unused"
         Dim summCA As String = ""
@@ -334,7 +334,7 @@ Public Class ExportBcrModel
                         detailWP = detailTask.WorkPackage
                         detailMileID = detailTask.MlsId
                         If detailWP <> "" And detailMileID <> "0" Then
-                            summUIDTextAndMilestoneUIDs.Add(New KeyValuePair(Of String, String)(detailWP, detailMileID))
+                            packageMilestoneIDs.Add(New KeyValuePair(Of String, String)(detailWP, detailMileID))
                             If Not dictPackageIDs.ContainsKey(detailWP) Then
                                 dictPackageIDs(detailWP) = New List(Of TaskData)
                             End If
@@ -374,14 +374,14 @@ Public Class ExportBcrModel
 
                 ' This finds packages where a milestone ID repeats. Example: package WP1 with IDs
                 ' 12, 12, 15 has 3 values but 2 distinct, so every WP1 detail is flagged.
-                mlsDups = summUIDTextAndMilestoneUIDs.ToLookup(Function(kvp) kvp.Key, Function(kvp) kvp.Value).
+                mlsDups = packageMilestoneIDs.ToLookup(Function(kvp) kvp.Key, Function(kvp) kvp.Value).
                             Where(Function(group) group.Select(Function(value) value).Distinct.Count() < group.Count).
                             Select(Function(group) group.Key)
 
                 If mlsDups IsNot Nothing AndAlso mlsDups.Count > 0 Then
-                    For Each uid As String In mlsDups
-                        For Each detTask As TaskData In dictPackageIDs(uid)
-                            AddIssue(issues, detTask, "Package ID """ & uid & """ has duplicate Milestone IDs assigned.")
+                    For Each packageID As String In mlsDups
+                        For Each detTask As TaskData In dictPackageIDs(packageID)
+                            AddIssue(issues, detTask, "Package ID """ & packageID & """ has duplicate Milestone IDs assigned.")
                         Next
                     Next
                 End If

@@ -379,7 +379,7 @@ Namespace MVVM.Model
                         ' milestones are required, or when the milestone ID is neither blank nor
                         ' "0". Example: an Actual Start, no Actual Finish and 100% raises two
                         ' issues, one for the range and one for the missing finish.
-                        If t.RequiesStartStopMilestones OrElse t.MlsId <> "" And t.MlsId <> "0" Then
+                        If t.RequiresStartStopMilestones OrElse t.MlsId <> "" And t.MlsId <> "0" Then
                             If t.ActualStart Is Nothing AndAlso camPCT > 0 Then
                                 issues.Add(New StatusLogicIssue(t.ID, t.UID, "CAM % Complete is > 0 but no Actual Start given."))
                             End If

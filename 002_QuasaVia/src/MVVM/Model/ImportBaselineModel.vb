@@ -55,12 +55,12 @@ Namespace MVVM.Model
 
         Public Sub ImportBaseline()
             Dim objApp = Nothing
-            Dim bDisplayAlerts As Boolean = True
+            Dim bCloseExcel As Boolean = True
 
             Const msg As String = "Please select the BRIDEVIK Baseline EV Data Export file"
             Const extensions As String = "Excel Worksheets|*.xls*"
 
-            Dim dResponses As String
+            Dim sImportFile As String
             Dim lRowIndex As Integer
             Dim lRowCt As Integer
             Dim bTaskError As Boolean = False
@@ -71,9 +71,9 @@ Namespace MVVM.Model
             ' mode back.
             lCalcPriorState = Me.ProjectApp.Calculation
 
-            dResponses = Core.Message.GetUserFile(Me.ViewWindow, msg, extensions, 1, Me.ThisProject.Path)
+            sImportFile = Core.Message.GetUserFile(Me.ViewWindow, msg, extensions, 1, Me.ThisProject.Path)
 
-            If String.IsNullOrEmpty(dResponses) = False AndAlso IO.File.Exists(dResponses) = True Then
+            If String.IsNullOrEmpty(sImportFile) = False AndAlso IO.File.Exists(sImportFile) = True Then
                 ' Checked before Excel is started, so an invalid profile exits with nothing to
                 ' clean up.
                 If Not _settingsProfile.IsValid Then
@@ -86,7 +86,7 @@ Namespace MVVM.Model
                     ' Get a new instance of Excel.
                     objApp = CType(CreateObject("Excel.Application"), Excel.Application)
                     With objApp
-                        .Workbooks.Open(Filename:=dResponses)
+                        .Workbooks.Open(Filename:=sImportFile)
                         .Application.DisplayAlerts = False
                     End With
 
@@ -227,11 +227,11 @@ Namespace MVVM.Model
                             "were ignored.", TITLE, MessageBoxButtons.OK, MessageBoxIcon.Error), Me.ViewWindow)
 
                         objApp.Visible = True
-                        bDisplayAlerts = False
+                        bCloseExcel = False
                     End If
 
                     ' On errors Excel is shown with the workbook unsaved, and clearing
-                    ' bDisplayAlerts stops the Finally block from closing it before the user can
+                    ' bCloseExcel stops the Finally block from closing it before the user can
                     ' review it.
                     If bErrors Then
                         Core.Message.ShowMessage(New ShowMessageBoxArgs("Issues were encountered while importing the Baseline EV Data. Some EV Data could not be set." & vbCrLf &
@@ -239,7 +239,7 @@ Namespace MVVM.Model
                             TITLE, MessageBoxButtons.OK, MessageBoxIcon.Exclamation), Me.ViewWindow)
 
                         objApp.Visible = True
-                        bDisplayAlerts = False
+                        bCloseExcel = False
                     Else
                         SetStatus("Closing Excel")
 
@@ -275,7 +275,7 @@ Namespace MVVM.Model
                     SetStatus("", False)
 
                     ' Also closes Excel when an exception ends the import after Excel was opened.
-                    If bDisplayAlerts = True Then
+                    If bCloseExcel = True Then
                         If objApp IsNot Nothing Then
                             objApp.DisplayAlerts = True
                             If objApp.ActiveWorkbook IsNot Nothing Then

@@ -114,8 +114,8 @@ Public Class ImportStatusModel
         Dim calcSetting As Long = ProjectApp.Calculation
         ' -1 means no task was matched.
         Dim lResultsArrCount As Long = -1
-        Dim bCritIssuesFound As Boolean = False
-        Dim headerData = 11
+        Dim bStatusApplied As Boolean = False
+        Const xlRangeValueXMLSpreadsheet As Integer = 11
 
         Try
             ' get the test file
@@ -159,7 +159,7 @@ Public Class ImportStatusModel
             End With
             ' The paste target is sized to the import's used range and starts at iUIDCol, which
             ' produces the eight-column offset in the column map.
-            resultsHeaderRange.Value(headerData) = objRange.Value(headerData)
+            resultsHeaderRange.Value(xlRangeValueXMLSpreadsheet) = objRange.Value(xlRangeValueXMLSpreadsheet)
 
             ' Test that the excel file is the correct format
             If Not IsValidFile(wsImport) Then
@@ -216,9 +216,7 @@ Public Class ImportStatusModel
             ' the override is on.
             If Not FindCriticalIssues(wsResults, lStatusCount) OrElse ViewModel.OverrideIssues = True Then
                 ImportStatus(wsResults, lStatusCount) ' Updates the actuals in the MPP file
-                ' Despite its name, this is set only when status was applied, and it chooses the
-                ' completion message below.
-                bCritIssuesFound = True
+                bStatusApplied = True
                 lResultsArrCount = CreateResultsReport(wsResults, lStatusCount)
                 FormatResultsReport(wsResults, lStatusCount, lResultsArrCount) ' formats the statused rows in the results work sheet
             End If
@@ -238,7 +236,7 @@ Public Class ImportStatusModel
             End With
 
             SetStatus("", False)
-            If bCritIssuesFound Then
+            If bStatusApplied Then
                 Dim messageArgs As New ShowMessageBoxArgs("Process complete! Please review the results report for possible issues.", TITLE, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Message.ShowMessage(messageArgs, ViewWindow)
             Else
@@ -299,12 +297,12 @@ Public Class ImportStatusModel
     ''' Clears or removes the comparison columns so they remain only where a critical issue needs
     ''' explaining.
     ''' </summary>
-    Private Sub ClearIssueDataColumns(ByRef wsImport As Worksheet)
+    Private Sub ClearIssueDataColumns(ByRef wsResults As Worksheet)
         Try
             Dim lLastRow As Long ' last Row of the spreadsheet
             Dim i As Long ' counter
             ' start from the end as depending on the options we cllear the specific columns
-            With wsImport
+            With wsResults
                 ' Read from the import's UID column, which every data row fills.
                 lLastRow = .Cells(.Rows.Count, iUIDCol).End(XlDirection.xlUp).Row
                 ' With no original data, or no critical issue at or below row 3, the four analysis
@@ -330,17 +328,17 @@ Public Class ImportStatusModel
     ''' Fills the results columns from the recalculated schedule and returns the last used index in
     ''' sIDArr, or -1 when no row matched a task.
     ''' </summary>
-    Private Function CreateResultsReport(ByRef wsImport As Worksheet, ByVal lLastRow As Long) As Long
+    Private Function CreateResultsReport(ByRef wsResults As Worksheet, ByVal lLastRow As Long) As Long
         Try
             Dim i As Long
             Dim oTask As MSProj.Task = Nothing
-            Dim lFieldType As Integer
+            Dim lLinkType As Integer
             Dim lResultsArrCount As Long = -1
 
             ' Recalculates so the result columns reflect the status just applied.
             ProjectApp.CalculateProject()
             ProjectApp.DisplayAlerts = True
-            With wsImport
+            With wsResults
                 For i = 3 To lLastRow
                     SetStatus("Row " & i - 1 & " of " & lLastRow - 1, False)
                     oTask = Nothing
@@ -455,8 +453,8 @@ Public Class ImportStatusModel
                     ' Dependencies include links in both directions. Checking From.ID against this
                     ' task keeps only links where this task is the successor.
                     For Each oDep As Object In oTask.TaskDependencies
-                        lFieldType = oDep.Type
-                        Select Case lFieldType
+                        lLinkType = oDep.Type
+                        Select Case lLinkType
                             ' A link is out of sequence when the successor has progressed past the
                             ' linked event while the predecessor has not. Here the successor has
                             ' finished but the predecessor has not.
@@ -521,14 +519,14 @@ Public Class ImportStatusModel
     ''' Returns True if any row has a critical issue. It also records the schedule's pre-import
     ''' actual start and CAM PC next to the original values.
     ''' </summary>
-    Private Function FindCriticalIssues(ByRef wsImport As Worksheet, ByVal lLastRow As Long) As Boolean
+    Private Function FindCriticalIssues(ByRef wsResults As Worksheet, ByVal lLastRow As Long) As Boolean
         Try
             FindCriticalIssues = False
             Dim oTask As MSProj.Task
             Dim arrFieldsMess As New List(Of String)
             Dim tmpString As String = ""
 
-            With wsImport
+            With wsResults
                 ' for each row in the spreadsheet starting at row 3
                 _hasOgData = .Cells(.Rows.Count, iOgPCCol).End(XlDirection.xlUp).Row > 1
                 For i = 3 To lLastRow
@@ -618,7 +616,7 @@ Public Class ImportStatusModel
     ''' Applies actual dates, forecast dates, duration and CAM PC from each data row to its task.
     ''' Summary, inactive and missing tasks are skipped.
     ''' </summary>
-    Private Sub ImportStatus(wsImport As Worksheet, ByVal lLastRow As Long)
+    Private Sub ImportStatus(wsResults As Worksheet, ByVal lLastRow As Long)
         Try
             Dim sStartTime As String
             Dim sFinishTime As String
@@ -631,7 +629,7 @@ Public Class ImportStatusModel
 
             Dim dFFDate As Date, dFSDate As Date
 
-            With wsImport
+            With wsResults
                 ' for each row in the spreadsheet starting at row 3
                 For iCnt = 3 To lLastRow
 
@@ -753,10 +751,10 @@ Public Class ImportStatusModel
     ''' <summary>
     ''' Inserts a group header row and labels the row-2 headers for every report section.
     ''' </summary>
-    Private Sub CreateResultsReportHeaders(wsImport As Worksheet)
+    Private Sub CreateResultsReportHeaders(wsResults As Worksheet)
         Try
             Dim i As Integer
-            With wsImport
+            With wsResults
                 ' Pushes the pasted import header down to row 2, so data starts at row 3. This is
                 ' why every row loop starts at 3 and why lStatusCount must be read after this
                 ' call.
@@ -883,7 +881,7 @@ Public Class ImportStatusModel
     ''' Adds change highlighting and borders, then inserts the Task ID column and shifts every index
     ''' at and after iUIDCol.
     ''' </summary>
-    Private Sub FormatResultsReport(ByRef wsImport As Worksheet, ByVal lLastRow As Long, ByVal lArrCount As Long)
+    Private Sub FormatResultsReport(ByRef wsResults As Worksheet, ByVal lLastRow As Long, ByVal lArrCount As Long)
         Dim rgWs As Range = Nothing
         Const xlColorIndexRed As Integer = 3
         Const xlColorIndexWhite As Integer = 2
@@ -891,7 +889,7 @@ Public Class ImportStatusModel
             ' Add Imported Status Formatting
 
             SetStatus("Applying report format conditions and layout", True)
-            With wsImport
+            With wsResults
 
                 ' for columns UID up to and Includeing Agency ACtual Start Date.... add conditional formatting
                 Dim strFormula As String

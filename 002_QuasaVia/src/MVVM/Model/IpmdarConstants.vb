@@ -28,11 +28,11 @@ Namespace MVVM.Model
             Dim scrubProp As PropertyInfo
             Dim strTrimProp As String = ""
             Dim strCleanProp As String = ""
-            Dim smolSpaces As String = "\s+"
+            Dim multipleSpaces As String = "\s+"
             Dim nonTypical As String = "[^\u0020-\u007E]+"
             Dim nonLegal As String = "[\u0000-\u0008\u000B-\u000C\u000E-\u001F\u007F]+"
 
-            Dim rgxSmolSpaces As New Regex(smolSpaces)
+            Dim rgxMultipleSpaces As New Regex(multipleSpaces)
             Dim rgxNonTypical As New Regex(nonTypical) 'Characters Between 32-126
             Dim rgxNonLegal As New Regex(nonLegal)  'Characters between 0-8, 11-12, 14-31 and 127 
 
@@ -48,7 +48,7 @@ Namespace MVVM.Model
                         ' Tab, LF and CR are not in nonLegal, so for non-ID text they survive to
                         ' this step and become single spaces. ID text has already lost them.
                         ' Example: "AB<tab>C" gives "AB C" for a name and "ABC" for an ID.
-                        strCleanProp = rgxSmolSpaces.Replace(strCleanProp, " ").Trim()
+                        strCleanProp = rgxMultipleSpaces.Replace(strCleanProp, " ").Trim()
                         ' Text that is empty after cleaning is stored as Nothing, never as "".
                         If strCleanProp = "" Then strCleanProp = Nothing
                         scrubProp.SetValue(oToTrim, strCleanProp)

@@ -10,12 +10,12 @@ Namespace MVVM.Model
     Public Class IpmdarHomeModel
         Inherits Core.ObservableObject
 
-        Private _viewWIndow As IpmdarHomeView
+        Private _viewWindow As IpmdarHomeView
         Private _ipmdarModel As IpmdarModel
 
         Public Sub New(viewWindow As IpmdarHomeView)
             _ipmdarModel = New IpmdarModel()
-            _viewWIndow = viewWindow
+            _viewWindow = viewWindow
         End Sub
 
         Public Sub ShowErrors()
@@ -23,7 +23,7 @@ Namespace MVVM.Model
             ' modal over the home window.
             If _ipmdarModel.MasterErrorList IsNot Nothing AndAlso _ipmdarModel.MasterErrorList.Count <> 0 Then
                 'Using New Sub Window for Errors
-                Dim errView As New ErrorView(_ipmdarModel.MasterErrorList) With {.Owner = _viewWIndow}
+                Dim errView As New ErrorView(_ipmdarModel.MasterErrorList) With {.Owner = _viewWindow}
                 errView.ShowDialog()
             End If
         End Sub

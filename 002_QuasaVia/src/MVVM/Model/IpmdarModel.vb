@@ -296,15 +296,15 @@ Public Class IpmdarModel
             'Get a Parent ID flag for each task whether it is or isn't a Parent for later phases. While doing that, populate the full list of Unique IDs.
             For Each tSelTask As Task In msTasks
                 If tSelTask IsNot Nothing Then
-                    Dim sParentUID As String
+                    Dim sTaskUID As String
 
                     If bHasSubprojects Then
-                        sParentUID = CObj(tSelTask).Guid.ToString
+                        sTaskUID = CObj(tSelTask).Guid.ToString
                     Else
-                        sParentUID = tSelTask.UniqueID.ToString
+                        sTaskUID = tSelTask.UniqueID.ToString
                     End If
 
-                    hashAllTaskUIDs.Add(sParentUID)
+                    hashAllTaskUIDs.Add(sTaskUID)
                 End If
             Next
 
@@ -694,16 +694,16 @@ Public Class IpmdarModel
 
             'Zip everything
             If File.Exists(fileFullName) Then
-                Dim com As String
+                Dim sZipName As String
                 ' Appends " (1)", " (2)" and so on until the name is free, so earlier archives are
                 ' kept.
                 Dim f As Integer = 1 'I know it's a bad loop, but I want to not destroy old files, so create an increment
                 Do
-                    com = $"{Path.GetFileNameWithoutExtension(fileFullName)} ({f}).zip"
+                    sZipName = $"{Path.GetFileNameWithoutExtension(fileFullName)} ({f}).zip"
                     f += 1
-                Loop Until Not File.Exists($"{sFilePath}\{com}")
+                Loop Until Not File.Exists($"{sFilePath}\{sZipName}")
 
-                fileFullName = $"{sFilePath}\{com}"
+                fileFullName = $"{sFilePath}\{sZipName}"
             End If
             Me.ZipFiles(fileFullName, fFiles)
 

@@ -106,34 +106,34 @@ Namespace MVVM.Model
                 ' If Software\Classes cannot be opened, HK is Nothing and the loop throws; the
                 ' catch turns that into False.
                 Dim HK As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Classes")
-                Dim ffMILForward As String = "NA"
-                Dim mksign As Boolean = False
+                Dim sMilesExtension As String = "NA"
+                Dim bMilesClassFound As Boolean = False
                 ' "Milestones" must match exactly, including case. The extension check ignores
                 ' case.
                 For Each SN As String In HK.GetSubKeyNames
-                    If SN = "Milestones" Then mksign = True
+                    If SN = "Milestones" Then bMilesClassFound = True
                     Select Case SN.ToLower
                         Case ".mlj" 'Milestones Professional
-                            ffMILForward = SN.ToLower
+                            sMilesExtension = SN.ToLower
                         Case ".mlh"
-                            ffMILForward = SN.ToLower
+                            sMilesExtension = SN.ToLower
                         Case ".mlg"
-                            ffMILForward = SN.ToLower
+                            sMilesExtension = SN.ToLower
                         Case ".mlf"
-                            ffMILForward = SN.ToLower
+                            sMilesExtension = SN.ToLower
                         Case ".mle"
-                            ffMILForward = SN.ToLower
+                            sMilesExtension = SN.ToLower
                         Case ".mld"
-                            ffMILForward = SN.ToLower
+                            sMilesExtension = SN.ToLower
                         Case ".mlb"
-                            ffMILForward = SN.ToLower
+                            sMilesExtension = SN.ToLower
                     End Select
                 Next
                 HK.Close()
                 ' Installed means both the "Milestones" class and at least one listed extension
                 ' are registered. Either one alone gives False.
-                If mksign And ffMILForward = "NA" Then Return False          'MILESTONES not installed
-                Return mksign
+                If bMilesClassFound And sMilesExtension = "NA" Then Return False          'MILESTONES not installed
+                Return bMilesClassFound
             Catch ex As Exception
                 Return False
             End Try

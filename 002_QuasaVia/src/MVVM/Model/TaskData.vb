@@ -42,7 +42,7 @@ Public Class TaskData
         End Get
     End Property
 
-    Public ReadOnly Property RequiesStartStopMilestones As Boolean
+    Public ReadOnly Property RequiresStartStopMilestones As Boolean
         Get
             Dim result As Boolean
 
