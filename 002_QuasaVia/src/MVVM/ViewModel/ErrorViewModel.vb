@@ -80,7 +80,7 @@ Namespace MVVM.ViewModel
                 Dim paramStr As String = param.ToString()
                 ' A "UID:" prefix, in any case, means the number is a unique ID; any other prefix,
                 ' such as "ID:12", is looked up by ID.
-                Dim trimZero As Boolean = paramStr.StartsWith("UID:", StringComparison.OrdinalIgnoreCase)
+                Dim isUniqueId As Boolean = paramStr.StartsWith("UID:", StringComparison.OrdinalIgnoreCase)
                 ' Splits at the first colon only, so "UID:42" gives "42"; text with no colon or a
                 ' non-numeric tail does nothing.
                 Dim parts() As String = paramStr.Split({":"c}, 2)
@@ -95,7 +95,7 @@ Namespace MVVM.ViewModel
                         Dim proj As Microsoft.Office.Interop.MSProject.Project = projApp.ActiveProject
                         Dim tsk As Microsoft.Office.Interop.MSProject.Task = Nothing
 
-                        If trimZero Then
+                        If isUniqueId Then
                             ' it is a unique ID
                             Try
                                 ' A number outside Int32 range makes CInt throw, and a missing
@@ -121,7 +121,7 @@ Namespace MVVM.ViewModel
                         ' reach rows above the current one.
                         projApp.SelectBeginning()
 
-                        If trimZero Then
+                        If isUniqueId Then
                             projApp.Find("Unique ID", "equals", taskId, True, False)
                             ' A filter or a collapsed summary can hide the row. In that case the
                             ' filter is cleared, the outline is expanded to the task, and the

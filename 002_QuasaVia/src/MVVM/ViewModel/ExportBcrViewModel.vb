@@ -325,7 +325,7 @@ Namespace MVVM.ViewModel
                 'Process what is showing in the log here
                 '   Warning 1: WF.MessageBoxIcon.Exclamation -> Dialogresult: YesNo
                 '   Error 1: WF.MessageBoxIcon.Error -> Dialogresult: OK
-                Dim msgBoxResult As WF.MessageBoxIcon = WF.MessageBoxIcon.None
+                Dim msgBoxIcon As WF.MessageBoxIcon = WF.MessageBoxIcon.None
                 Dim messageValue As String = ""
                 Dim btn As MessageBoxButton = MessageBoxButton.OK
                 If bcrIssueLog.Count > 0 Then
@@ -335,11 +335,11 @@ Namespace MVVM.ViewModel
                     If bcrIssueLog.TrueForAll(Function(t) t.Type = "WARNING") And Not runFromExportButton Then
                         messageValue = $"Potential issues detected! Do you want to review the warnings " &
                                                 $"before continuing the export?"
-                        msgBoxResult = WF.MessageBoxIcon.Warning
+                        msgBoxIcon = WF.MessageBoxIcon.Warning
                         btn = MessageBoxButton.YesNo
                     Else
                         messageValue = $"Errors detected! Please resolve the errors before continuing the export."
-                        msgBoxResult = WF.MessageBoxIcon.Error
+                        msgBoxIcon = WF.MessageBoxIcon.Error
                         btn = MessageBoxButton.OK
                         acceptableWarningsExist = False
                     End If
@@ -348,7 +348,7 @@ Namespace MVVM.ViewModel
                     ' without an extra click.
                     If Not runFromExportButton Then
                         messageValue = $"Validation complete with no errors!"
-                        msgBoxResult = WF.MessageBoxIcon.Information
+                        msgBoxIcon = WF.MessageBoxIcon.Information
                         btn = MessageBoxButton.OK
                     End If
                 End If
@@ -358,7 +358,7 @@ Namespace MVVM.ViewModel
 
                 'Show the results if appropriate
                 If btn = MessageBoxButton.YesNo Then
-                    Dim args As New ShowMessageBoxArgs(messageValue, TITLE, btn, msgBoxResult)
+                    Dim args As New ShowMessageBoxArgs(messageValue, TITLE, btn, msgBoxIcon)
                     Call Message.ShowMessage(args, Nothing)
                     ' Answering No means the user skips the review and continues. Answering Yes
                     ' opens the issue list and stops the run by returning False.
@@ -369,7 +369,7 @@ Namespace MVVM.ViewModel
                         errView.ShowDialog()
                     End If
                 ElseIf Not String.IsNullOrEmpty(messageValue) Then
-                    Call Message.ShowMessage(New ShowMessageBoxArgs(messageValue, TITLE, btn, msgBoxResult), ViewWindow)
+                    Call Message.ShowMessage(New ShowMessageBoxArgs(messageValue, TITLE, btn, msgBoxIcon), ViewWindow)
                     If Not acceptableWarningsExist Then
                         Dim errView As New ErrorView(bcrIssueLog)
                         errView.Owner = ViewWindow

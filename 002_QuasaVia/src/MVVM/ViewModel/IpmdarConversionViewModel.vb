@@ -108,24 +108,24 @@ Namespace MVVM.ViewModel
         End Sub
 
         Public Function MigrateRegistryProfile(profileName As String) As IpmdarSettings
-            Dim mpxjExportSettings As New IpmdarSettings(profileName)
+            Dim migratedSettings As New IpmdarSettings(profileName)
             ' If loading, cleansing or saving throws, the defaults are set but not saved here;
             ' ConvertProfile saves them afterwards.
             Try
-                mpxjExportSettings.LoadFromRegistry(AddinModule.CurrentInstance.HostApplication)
-                mpxjExportSettings.CleanseLegacyDefaultValues()
+                migratedSettings.LoadFromRegistry(AddinModule.CurrentInstance.HostApplication)
+                migratedSettings.CleanseLegacyDefaultValues()
 
                 ' This will trigger the save of any new values.  Kind of sucks that we have to do this.
                 ' That being said, we need to do INTENTIONALLY because otherwise the code will run
                 ' an automatic conversion EVERY time the input form is loaded, not just the first time.
-                mpxjExportSettings.SaveSettingsToSchedule()
+                migratedSettings.SaveSettingsToSchedule()
 
             Catch ex As System.Exception
                 ' Must not have been a registry based entry OR it lost it's settings.
                 ' So, Load defaults and save (thereby adding the information).
-                mpxjExportSettings.InitializeDefaultValues()
+                migratedSettings.InitializeDefaultValues()
             End Try
-            Return mpxjExportSettings
+            Return migratedSettings
         End Function
 
     End Class
