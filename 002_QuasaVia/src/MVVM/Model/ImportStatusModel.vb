@@ -765,13 +765,13 @@ Public Class ImportStatusModel
                 Dim rgOutDeltaHead As Range = .Range(.Cells(1, 24), .Cells(1, 25))
                 Dim rgOutCritFlags As Range = .Range(.Cells(1, 26), .Cells(2, 26))
                 Dim rgOutNewActualHead As Range = .Range(.Cells(1, 27), .Cells(1, 28))
-                Dim rgOutNewMsstarHead As Range = .Range(.Cells(1, 29), .Cells(1, 30))
+                Dim rgOutImsBeforeHead As Range = .Range(.Cells(1, 29), .Cells(1, 30))
                 Dim rgColTypeHeader As Range = .Range(.Cells(1, 1), .Cells(2, 8))
                 Dim rgColDtHeader As Range = .Range(.Cells(1, 9), .Cells(2, 15))
                 Dim rgColForecastDtHeader As Range = .Range(.Cells(1, 16), .Cells(2, 23))
                 Dim rgColDeltaHeader As Range = .Range(.Cells(1, 24), .Cells(2, 25))
                 Dim rgColParentageHeader As Range = .Range(.Cells(1, 26), .Cells(2, 30))
-                Dim arrRanges() As Range = {rgOutMainHead, rgOutResultsHead, rgOutForecastHead, rgOutDeltaHead, rgOutCritFlags, rgOutNewActualHead, rgOutNewMsstarHead}
+                Dim arrRanges() As Range = {rgOutMainHead, rgOutResultsHead, rgOutForecastHead, rgOutDeltaHead, rgOutCritFlags, rgOutNewActualHead, rgOutImsBeforeHead}
                 Dim arrColType() As Range = {rgColTypeHeader, rgColDtHeader, rgColForecastDtHeader, rgColDeltaHeader, rgColParentageHeader}
                 Dim idx As Integer
                 .Cells(1, 1).Value = "Task Info"
